@@ -8,11 +8,6 @@ Imports Newtonsoft.Json.Linq
 
 Partial Public Class clsGDbroker
 
-    Private Shared Function SqlEscape(value As String) As String
-        If value Is Nothing Then Return ""
-        Return value.Replace("\", "\\").Replace("'", "''")
-    End Function
-
     Function patnInfoSearch(patinfo As String, jobId As String) As Boolean
         Dim jsonResult As JObject = New JObject()
         Dim patntList As JArray = New JArray
