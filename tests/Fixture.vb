@@ -1,0 +1,135 @@
+Imports System.Collections.Concurrent
+Imports System.Runtime.ExceptionServices
+Imports System.Threading
+Imports MySql.Data.MySqlClient
+Imports pelnodexModCommon.modCommon
+Imports pelnodexVarSetup.clsVarSetup
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' What the tests share: the chart database and the bridge folder, emptied before each test and
+''' laid with a small clinic, and what the bridge was handed to send.
+''' </summary>
+Module Fixture
+    Public ReadOnly Bridge As String = Path.Combine(Environment.CurrentDirectory, "gdbridge")
+    Public ReadOnly Today As String = Date.Now.ToString("yyyyMMdd")
+    Public Const Chart As String = "00000001"
+    Public Const Jumin As String = "9001011234567"
+
+    ''' <summary>
+    ''' Empties the tables and the bridge folder, then lays two active rooms (01 내과 of department
+    ''' 1601, 02 정형외과 of 1605) and patient 00000001 with an insurance row.
+    ''' </summary>
+    Sub Reset(Optional makeBridge As Boolean = True)
+        If Directory.Exists(Bridge) Then Directory.Delete(Bridge, True)
+        If makeBridge Then Directory.CreateDirectory(Bridge)
+        Directory.CreateDirectory(Path.Combine(BasePath, "gdErrLog"))
+        For Each table In {"wj", "wjlog", "bh", "bhlog", "jd", "yk", "it", "doctor", "kt"}
+            Exec("DELETE FROM " & table)
+        Next
+        Exec("DROP TABLE IF EXISTS gdsenddata")
+        Row("kt", "kt_code", "1601", "kt_myung", "내과")
+        Row("kt", "kt_code", "1605", "kt_myung", "정형외과")
+        Row("doctor", "doctor_code", "01", "doctor_kwamok", "01", "doctor_meonheo", "11111", "doctor_myung", "내과1",
+            "doctor_name", "김의사", "doctor_ymd", "20200101", "doctor_saup", "01")
+        Row("doctor", "doctor_code", "02", "doctor_kwamok", "05", "doctor_meonheo", "22222", "doctor_myung", "정형1",
+            "doctor_name", "이의사", "doctor_ymd", "20200101", "doctor_saup", "01")
+        Row("wj", "wj_chart", Chart, "wj_suname", "홍길동", "wj_hptel", "010-1234-5678", "wj_sex", "M",
+            "wj_birthday", "19900101", "wj_juso", "서울", "wj_post", "01234", "wj_lymd", Today)
+        Exec("UPDATE wj SET wj_jumin = hex(aes_encrypt(@p0, 'YOUR_AES_KEY')) WHERE wj_chart = @p1", Jumin, Chart)
+        Row("bh", "bh_chart", Chart, "bh_chymd", "20240101", "bh_yuhyung", "01")
+        Exec("UPDATE bh SET bh_wjauto = (SELECT wj_auto FROM wj WHERE wj_chart = @p0)", Chart)
+    End Sub
+
+    ''' <summary>Inserts one row from column and value pairs; the values go in as parameters.</summary>
+    Sub Row(table As String, ParamArray pairs() As String)
+        Dim columns = Enumerable.Range(0, pairs.Length \ 2).Select(Function(i) pairs(2 * i)).ToArray()
+        Exec(String.Format("INSERT INTO {0} ({1}) VALUES ({2})", table, String.Join(", ", columns),
+                           String.Join(", ", columns.Select(Function(c, i) "@p" & i))),
+             Enumerable.Range(0, columns.Length).Select(Function(i) pairs(2 * i + 1)).ToArray())
+    End Sub
+
+    Function Exec(sql As String, ParamArray values() As Object) As Integer
+        Return Command(sql, values).ExecuteNonQuery()
+    End Function
+
+    ''' <summary>The first column of the first row, as text; Nothing when there is no row.</summary>
+    Function Value(sql As String, ParamArray values() As Object) As String
+        Dim result = Command(sql, values).ExecuteScalar()
+        Return If(result Is Nothing, Nothing, CStr(result))
+    End Function
+
+    Private Function Command(sql As String, values() As Object) As MySqlCommand
+        If myCon.State <> ConnectionState.Open Then myCon.Open()
+        myCon.ChangeDatabase("cs2002")
+        Dim cmd As New MySqlCommand(sql, myCon)
+        For i = 0 To values.Length - 1
+            cmd.Parameters.AddWithValue("@p" & i, values(i))
+        Next
+        Return cmd
+    End Function
+
+    ''' <summary>What the program handed the bridge to send, in order; only eventId's when given.</summary>
+    Function Sent(Optional eventId As Integer = -1) As List(Of JObject)
+        Dim folder = Path.Combine(Bridge, "out")
+        If Not Directory.Exists(folder) Then Return New List(Of JObject)
+        Return Directory.GetFiles(folder).OrderBy(Function(f) f).
+            Select(Function(f) JObject.Parse(File.ReadAllText(f))).
+            Where(Function(j) eventId = -1 OrElse CInt(j("eventId")) = eventId).ToList()
+    End Function
+
+    ''' <summary>The one message of eventId that was sent.</summary>
+    Function SentOne(eventId As Integer) As JObject
+        Return Assert.Single(Sent(eventId))
+    End Function
+
+    Private ReadOnly WindowWork As New BlockingCollection(Of Action)
+    Private WindowThread As Thread
+
+    ''' <summary>
+    ''' Runs a test of the window on the one thread kept for windows, as the program's main thread:
+    ''' WinForms gives it its synchronization context, and Mono posts every callback to the first
+    ''' thread that used WinForms.
+    ''' </summary>
+    Sub OnWindowThread(body As Action)
+        If WindowThread Is Nothing Then
+            WindowThread = New Thread(Sub()
+                                          For Each work In WindowWork.GetConsumingEnumerable()
+                                              work()
+                                          Next
+                                      End Sub) With {.IsBackground = True}
+            WindowThread.SetApartmentState(ApartmentState.STA)
+            WindowThread.Start()
+        End If
+        Dim failure As Exception = Nothing
+        Using done As New ManualResetEventSlim
+            WindowWork.Add(Sub()
+                               Try
+                                   body()
+                               Catch ex As Exception
+                                   failure = ex
+                               End Try
+                               done.Set()
+                           End Sub)
+            done.Wait()
+        End Using
+        If failure IsNot Nothing Then ExceptionDispatchInfo.Capture(failure).Throw()
+    End Sub
+
+    ''' <summary>Starts the program as Sub Main does and hands back its window.</summary>
+    Function StartWindow() As frmGDbroker
+        Dim broker As New clsGDbroker
+        broker.GDbrokerShow(New userRecord, broker)
+        Return Application.OpenForms.OfType(Of frmGDbroker).Single()
+    End Function
+
+    ''' <summary>Runs the window's messages until done or ten seconds have passed.</summary>
+    Sub Pump(done As Func(Of Boolean))
+        Dim deadline = Date.Now.AddSeconds(10)
+        While Not done() AndAlso Date.Now < deadline
+            Application.DoEvents()
+            Thread.Sleep(20)
+        End While
+    End Sub
+End Module
