@@ -120,7 +120,7 @@ Partial Public Class clsGDbroker
             Dim myJson As Newtonsoft.Json.Linq.JObject = New Newtonsoft.Json.Linq.JObject()
             jsonReturn = myJson.ToString     ' test용
             myJson.Add("eventId", 203)
-            myJson.Add("jobId", _jupsuRequest.JobId)
+            myJson.Add("jobId", _yeyakCancel.JobId)
             myJson.Add("code", 6)
             myJson.Add("message", "알 수 없는 예외가 발생했습니다.")
             jsonReturn = myJson.ToString     ' test용

@@ -35,12 +35,27 @@ Module Fixture
             "doctor_name", "김의사", "doctor_ymd", "20200101", "doctor_saup", "01")
         Row("doctor", "doctor_code", "02", "doctor_kwamok", "05", "doctor_meonheo", "22222", "doctor_myung", "정형1",
             "doctor_name", "이의사", "doctor_ymd", "20200101", "doctor_saup", "01")
-        Row("wj", "wj_chart", Chart, "wj_suname", "홍길동", "wj_hptel", "010-1234-5678", "wj_sex", "M",
-            "wj_birthday", "19900101", "wj_juso", "서울", "wj_post", "01234", "wj_lymd", Today)
-        Exec("UPDATE wj SET wj_jumin = hex(aes_encrypt(@p0, 'YOUR_AES_KEY')) WHERE wj_chart = @p1", Jumin, Chart)
-        Row("bh", "bh_chart", Chart, "bh_chymd", "20240101", "bh_yuhyung", "01")
-        Exec("UPDATE bh SET bh_wjauto = (SELECT wj_auto FROM wj WHERE wj_chart = @p0)", Chart)
+        Patient(Chart, "010-1234-5678", Jumin, "wj_suname", "홍길동", "wj_sex", "M", "wj_birthday", "19900101", "wj_juso", "서울")
     End Sub
+
+    ''' <summary>
+    ''' A patient seen today, with the resident number encrypted as the chart program stores it, more
+    ''' columns from pairs, and an insurance row of type 01.
+    ''' </summary>
+    Sub Patient(chartNo As String, cellphone As String, residentNo As String, ParamArray pairs() As String)
+        Row("wj", {"wj_chart", chartNo, "wj_hptel", cellphone, "wj_lymd", Today}.Concat(pairs).ToArray())
+        Exec("UPDATE wj SET wj_jumin = hex(aes_encrypt(@p0, 'YOUR_AES_KEY')) WHERE wj_chart = @p1", residentNo, chartNo)
+        Exec("INSERT INTO bh (bh_wjauto, bh_chart, bh_chymd, bh_yuhyung) SELECT wj_auto, wj_chart, '20240101', '01' FROM wj WHERE wj_chart = @p0", chartNo)
+    End Sub
+
+    ''' <summary>A request of the service as JSON text, from name and value pairs.</summary>
+    Function Request(eventId As Integer, ParamArray pairs() As Object) As String
+        Dim json As New JObject From {{"eventId", eventId}}
+        For i = 0 To pairs.Length - 1 Step 2
+            json.Add(New JProperty(CStr(pairs(i)), pairs(i + 1)))
+        Next
+        Return json.ToString
+    End Function
 
     ''' <summary>Inserts one row from column and value pairs; the values go in as parameters.</summary>
     Sub Row(table As String, ParamArray pairs() As String)
@@ -56,8 +71,15 @@ Module Fixture
 
     ''' <summary>The first column of the first row, as text; Nothing when there is no row.</summary>
     Function Value(sql As String, ParamArray values() As Object) As String
-        Dim result = Command(sql, values).ExecuteScalar()
-        Return If(result Is Nothing, Nothing, CStr(result))
+        Return Fields(sql, values).FirstOrDefault()
+    End Function
+
+    ''' <summary>The columns of the first row, as text; empty when there is no row.</summary>
+    Function Fields(sql As String, ParamArray values() As Object) As String()
+        Using reader = Command(sql, values).ExecuteReader()
+            If Not reader.Read() Then Return {}
+            Return Enumerable.Range(0, reader.FieldCount).Select(Function(i) CStr(reader(i))).ToArray()
+        End Using
     End Function
 
     Private Function Command(sql As String, values() As Object) As MySqlCommand
