@@ -78,11 +78,11 @@ Partial Public Class clsGDbroker
             ' needs at least three parts, or ds(2) throws.
             ds = Split(JupsuId, "a")
             GubunId = Left(ds(2), 6) '고유번호로 대체
-            ' For reservations, gdsd_ymd and gdsd_jtime take the first six characters of the
-            ' second and third parts. Other kinds store today's date and the first six characters
-            ' of the third part as the time.
+            ' For reservations, gdsd_ymd takes the second part (the booking's yyyyMMdd) and
+            ' gdsd_jtime the first six characters of the third. Other kinds store today's date and
+            ' the first six characters of the third part as the time.
             If Gubun = 200 Then
-                GubunIdS = Left(ds(1), 6)
+                GubunIdS = ds(1)
             End If
         End If
         ' gdsd_auto is given NULL so the database assigns it. gdsd_sendconfirm starts at '0', and

@@ -2,6 +2,7 @@ Imports System.Collections.Concurrent
 Imports System.Runtime.ExceptionServices
 Imports System.Threading
 Imports MySql.Data.MySqlClient
+Imports Newtonsoft.Json
 Imports pelnodexModCommon.modCommon
 Imports pelnodexVarSetup.clsVarSetup
 
@@ -92,12 +93,15 @@ Module Fixture
         Return cmd
     End Function
 
-    ''' <summary>What the program handed the bridge to send, in order; only eventId's when given.</summary>
+    ''' <summary>
+    ''' What the program handed the bridge to send, in order; only eventId's when given. Dates stay
+    ''' text as they were sent.
+    ''' </summary>
     Function Sent(Optional eventId As Integer = -1) As List(Of JObject)
         Dim folder = Path.Combine(Bridge, "out")
         If Not Directory.Exists(folder) Then Return New List(Of JObject)
         Return Directory.GetFiles(folder).OrderBy(Function(f) f).
-            Select(Function(f) JObject.Parse(File.ReadAllText(f))).
+            Select(Function(f) JsonConvert.DeserializeObject(Of JObject)(File.ReadAllText(f), New JsonSerializerSettings With {.DateParseHandling = DateParseHandling.None})).
             Where(Function(j) eventId = -1 OrElse CInt(j("eventId")) = eventId).ToList()
     End Function
 
