@@ -46,24 +46,40 @@ static char *read_file(const char *path, long *size)
     return text;
 }
 
+struct request {
+    char *text;
+    long size;
+};
+
+/* Each request reaches the callback on a thread of its own that ends afterwards: a thread that
+ * has run managed code and lives on keeps Mono from ending the program. */
+static void *deliver(void *arg)
+{
+    struct request *request = arg;
+    pthread_mutex_lock(&lock);
+    gdl_callback cb = callback;
+    pthread_mutex_unlock(&lock);
+    cb(request->text, (unsigned int)request->size);
+    return NULL;
+}
+
 static void *watch(void *unused)
 {
     char dir[4096], path[8192];
     struct dirent **names;
-    long size;
+    struct request request;
+    pthread_t thread;
     int i, n;
     for (;;) {
         snprintf(dir, sizeof dir, "%s/in", folder());
         n = scandir(dir, &names, NULL, alphasort);
         for (i = 0; i < n; i++) {
             snprintf(path, sizeof path, "%s/%s", dir, names[i]->d_name);
-            char *text = names[i]->d_name[0] == '.' ? NULL : read_file(path, &size);
-            if (text) {
-                pthread_mutex_lock(&lock);
-                gdl_callback cb = callback;
-                pthread_mutex_unlock(&lock);
-                cb(text, (unsigned int)size);
-                free(text);
+            request.text = names[i]->d_name[0] == '.' ? NULL : read_file(path, &request.size);
+            if (request.text) {
+                if (pthread_create(&thread, NULL, deliver, &request) == 0)
+                    pthread_join(thread, NULL);
+                free(request.text);
                 unlink(path);
             }
             free(names[i]);

@@ -1,6 +1,6 @@
 -- Stand-in for the chart program's database cs2002: the tables selriNia reads and writes, with
 -- only the columns it uses. Text columns are NOT NULL DEFAULT '' (the code reads them as
--- strings). gdsenddata is not here: the program creates it itself.
+-- strings). gdsenddata is not here: the program creates it itself. At the end, a small clinic.
 CREATE DATABASE IF NOT EXISTS cs2002 CHARACTER SET utf8mb4;
 USE cs2002;
 
@@ -114,3 +114,13 @@ CREATE TABLE IF NOT EXISTS doctor (
 CREATE TABLE IF NOT EXISTS kt (
   kt_code VARCHAR(4) NOT NULL DEFAULT '', kt_myung VARCHAR(50) NOT NULL DEFAULT ''
 );
+
+-- A small clinic to start with: two departments with a room and doctor each, and one patient
+-- (resident number encrypted as the chart program's own SQL decrypts it) with an insurance row.
+INSERT INTO kt VALUES ('1601', '내과'), ('1605', '정형외과');
+INSERT INTO doctor (doctor_code, doctor_kwamok, doctor_meonheo, doctor_myung, doctor_name, doctor_ymd, doctor_saup)
+  VALUES ('01', '01', '11111', '내과1', '김의사', '20200101', '01'), ('02', '05', '22222', '정형1', '이의사', '20200101', '01');
+INSERT INTO wj (wj_chart, wj_suname, wj_jumin, wj_hptel, wj_sex, wj_birthday, wj_juso, wj_lymd)
+  VALUES ('00000001', '홍길동', hex(aes_encrypt('9001011234567', 'YOUR_AES_KEY')), '010-1234-5678', 'M', '19900101', '서울',
+          DATE_FORMAT(now(), '%Y%m%d'));
+INSERT INTO bh (bh_wjauto, bh_chart, bh_chymd, bh_yuhyung) SELECT wj_auto, wj_chart, '20240101', '01' FROM wj;
