@@ -63,7 +63,7 @@ Namespace pelnodexModCommon
         End Sub
 
         ''' <summary>The connection is opened from the settings when it is not open.</summary>
-        Private Function Command(con As MySqlConnection, sql As String, db As String, ParamArray values() As Object) As MySqlCommand
+        Friend Function Command(con As MySqlConnection, sql As String, db As String, ParamArray values() As Object) As MySqlCommand
             If con.State <> ConnectionState.Open Then con.Open()
             con.ChangeDatabase(db)
             Dim cmd As New MySqlCommand(sql, con)

@@ -1,7 +1,6 @@
 Imports System.Collections.Concurrent
 Imports System.Runtime.ExceptionServices
 Imports System.Threading
-Imports MySql.Data.MySqlClient
 Imports Newtonsoft.Json
 Imports pelnodexModCommon.modCommon
 Imports pelnodexVarSetup.clsVarSetup
@@ -67,7 +66,7 @@ Module Fixture
     End Sub
 
     Function Exec(sql As String, ParamArray values() As Object) As Integer
-        Return Command(sql, values).ExecuteNonQuery()
+        Return Command(myCon, sql, "cs2002", values).ExecuteNonQuery()
     End Function
 
     ''' <summary>The first column of the first row, as text; Nothing when there is no row.</summary>
@@ -77,20 +76,10 @@ Module Fixture
 
     ''' <summary>The columns of the first row, as text; empty when there is no row.</summary>
     Function Fields(sql As String, ParamArray values() As Object) As String()
-        Using reader = Command(sql, values).ExecuteReader()
+        Using reader = Command(myCon, sql, "cs2002", values).ExecuteReader()
             If Not reader.Read() Then Return {}
             Return Enumerable.Range(0, reader.FieldCount).Select(Function(i) CStr(reader(i))).ToArray()
         End Using
-    End Function
-
-    Private Function Command(sql As String, values() As Object) As MySqlCommand
-        If myCon.State <> ConnectionState.Open Then myCon.Open()
-        myCon.ChangeDatabase("cs2002")
-        Dim cmd As New MySqlCommand(sql, myCon)
-        For i = 0 To values.Length - 1
-            cmd.Parameters.AddWithValue("@p" & i, values(i))
-        Next
-        Return cmd
     End Function
 
     ''' <summary>
