@@ -19,10 +19,6 @@ Public Class ClinicEventTests
         Return TimeZoneInfo.ConvertTimeToUtc(local).ToString("yyyy-MM-dd'T'HH:mm:ss.000'Z'")
     End Function
 
-    Private Shared Function Picked(json As JToken, ParamArray names() As String) As String()
-        Return names.Select(Function(n) CStr(json(n))).ToArray()
-    End Function
-
     <Fact>
     Public Sub StatusChangesAreSentOnceAndRowsOfAnotherDayWait()
         Dim inRoom = Chart & "a" & Today & "a090000111", booked = Chart & "a" & Today & "a100000222"

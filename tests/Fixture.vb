@@ -94,6 +94,11 @@ Module Fixture
             Where(Function(j) eventId = -1 OrElse CInt(j("eventId")) = eventId).ToList()
     End Function
 
+    ''' <summary>The named fields of a message, as text.</summary>
+    Function Picked(json As JToken, ParamArray names() As String) As String()
+        Return names.Select(Function(n) CStr(json(n))).ToArray()
+    End Function
+
     ''' <summary>The one message of eventId that was sent.</summary>
     Function SentOne(eventId As Integer) As JObject
         Return Assert.Single(Sent(eventId))

@@ -17,7 +17,7 @@ Public Class ServiceRequestTests
         Assert.Equal({"p1/200", "p2/200", "p3/200"}, Codes(1))
         Dim both = replies(0)("result")("patntList").OrderBy(Function(p) CStr(p("patntChartId"))).ToList()
         Assert.Equal({Chart, "00000002"}, both.Select(Function(p) CStr(p("patntChartId"))))
-        Assert.Equal({Jumin, "01012345678", "1", "홍길동"}, {both(0)("regNum"), both(0)("cellphone"), both(0)("sexdstn"), both(0)("name")}.Select(Function(v) CStr(v)))
+        Assert.Equal({Jumin, "01012345678", "1", "홍길동"}, Picked(both(0), "regNum", "cellphone", "sexdstn", "name"))
         Assert.Equal({"00000002"}, replies(1)("result")("patntList").Select(Function(p) CStr(p("patntChartId"))))
         Assert.Equal("12345678", CStr(replies(2)("result")("hospitalNo")))
         Assert.Empty(replies(2)("result")("patntList"))
@@ -95,7 +95,7 @@ Public Class ServiceRequestTests
         Assert.Equal({"20270106", "053000", "01", "A | B// 내원경로 : 지인, C// 내원경로 : 지인", "0", "1"},
                      Fields("SELECT yk_ykymd, yk_yktime, yk_jinchal, yk_sayu, yk_check, yk_etc6 FROM yk WHERE yk_etc9 = @p0", bookingId))
         Dim status = SentOne(108)("receptionUpdateDto")
-        Assert.Equal({bookingId, "S03", "7", "01"}, {status("chartReceptnResultId1"), status("status"), status("deptCode"), status("roomCode")}.Select(Function(v) CStr(v)))
+        Assert.Equal({bookingId, "S03", "7", "01"}, Picked(status, "chartReceptnResultId1", "status", "deptCode", "roomCode"))
     End Sub
 
     <Fact>
