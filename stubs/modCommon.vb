@@ -110,10 +110,10 @@ Namespace pelnodexModCommon
 
         ''' <summary>
         ''' The age on ymd (yyyyMMdd) worked out of a resident number (yyMMdd, then a digit for the
-        ''' century and sex); sex comes back as M or F. Both are empty for a number too short.
+        ''' century and sex); sex comes back as M or F. Both are empty for a number missing or too short.
         ''' </summary>
         Public Function NaiGaesan2(ymd As String, jumin As String, ByRef sex As String) As String
-            Dim digits As String = Replace(jumin & "", "-", "")
+            Dim digits As String = Replace(jumin & "", "-", "") & ""
             If digits.Length < 7 OrElse Not IsNumeric(Left(digits, 7)) Then
                 sex = ""
                 Return ""
