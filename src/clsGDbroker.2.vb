@@ -29,7 +29,7 @@ Partial Public Class clsGDbroker
                       OR wj_hptel = CONCAT(left('{11}', 3),'-',SUBSTRING('{12}', 4, 4),'-',SUBSTRING('{13}', 8, 4)))  ", safeInfo, safeInfo, safeInfo, safeInfo,
                          safeInfo, safeInfo, safeInfo, safeInfo, safeInfo, safeInfo, safeInfo, safeInfo, safeInfo, safeInfo)
         Else '주민번호
-            query = query & String.Format(" aes_decrypt(unhex(wj_jumin) , 'YOUR_AES_KEY') = '{0}' ", safeInfo)
+            query = query & String.Format(" {0} = '{1}' ", Decryptsql("wj_jumin", ""), safeInfo)
         End If
         query = query & " ) GROUP BY wj_auto ORDER BY wj_lymd"
         Dim dt As DataTable = My_SELECT(myCon, query, WSREC.DBDir)
@@ -44,7 +44,7 @@ Partial Public Class clsGDbroker
                     .Add("hospitalNo", WKSREC(ARSaup).Yoyangno)
 
                     For Each dr As DataRow In dt.Rows
-                        _userRecord.yuhyung = Microsoft.VisualBasic.Left(dr("bhinfo"), 2)
+                        _userRecord.yuhyung = Microsoft.VisualBasic.Left(dr("bhinfo") & "", 2)
                         _userRecord.patntChartID = dr("wj_chart")
                         _userRecord.patnName = dr("wj_suname")
                         _userRecord.patnRegNum = dr("wjjumin")
@@ -80,7 +80,8 @@ Partial Public Class clsGDbroker
                             _userRecord.patnCellphone = ""
                         End If
                         If dr("wj_sex") = "M" Then : _userRecord.sexdstn = "1"
-                        ElseIf dr("wj_sex") = "F" Then : _userRecord.sexdstn = "2" : End If
+                        ElseIf dr("wj_sex") = "F" Then : _userRecord.sexdstn = "2"
+                        Else : _userRecord.sexdstn = "" : End If
                         _userRecord.brtdy = Trim(dr("wj_birthday") & "")
                         _userRecord.addr = Trim(dr("wj_juso") & "")
                         _userRecord.addrDetail = Trim(dr("wj_bunji") & "")
@@ -218,10 +219,10 @@ Partial Public Class clsGDbroker
             Next i
 
             If .patntChartId = "" Or .patntChartId = "NULL" Then
-                If .regNum <> "" Or .regNum <> "NULL" Then
+                If .regNum <> "" And .regNum <> "NULL" Then
                     regnumber = .regNum
                     Dim pNumber As String = ""
-                    Dim query = $" SELECT wj_chart, wj_hptel FROM wj WHERE  aes_decrypt(unhex(wj_jumin) , 'YOUR_AES_KEY') = '{SqlEscape(regnumber)}'  "
+                    Dim query = $" SELECT wj_chart, wj_hptel FROM wj WHERE  {Decryptsql("wj_jumin", "")} = '{SqlEscape(regnumber)}'  "
                     Dim dt As DataTable = My_SELECT(myCon, query, WSREC.DBDir)
                     If dt.Rows.Count <> 0 Then
                         .patntChartId = dt.Rows(0)("wj_chart")
@@ -234,7 +235,7 @@ Partial Public Class clsGDbroker
                             pNumber = Microsoft.VisualBasic.Left(dt.Rows(0)("wj_hptel"), 3) & Mid(dt.Rows(0)("wj_hptel"), 5, 4) & Mid(dt.Rows(0)("wj_hptel"), 10, 4)
                         End If
 
-                        If .cellphone <> pNumber Then
+                        If .cellphone <> "" AndAlso .cellphone <> pNumber Then
                             query = String.Format(" UPDATE wj SET wj_hptel = '{0}' WHERE wj_chart = '{1}' ", SqlEscape(.cellphone), SqlEscape(.patntChartId))
                             My_EXECUTE(myCon, query, WSREC.DBDir)
                         End If

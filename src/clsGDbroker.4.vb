@@ -183,14 +183,14 @@ Partial Public Class clsGDbroker
             If (.patntChartId = "" Or .patntChartId = "NULL") AndAlso (_jupsuRequest.regNum <> "" And _jupsuRequest.regNum <> "NULL") Then
                 reJumin = _jupsuRequest.regNum
                 Dim rePhone As String = ""
-                sql = $" SELECT wj_chart, wj_hptel, wj_juso, wj_bunji FROM wj WHERE  aes_decrypt(unhex(wj_jumin) , 'YOUR_AES_KEY') = '{MySqlHelper.EscapeString(If(reJumin, ""))}'  "
+                sql = $" SELECT wj_chart, wj_hptel, wj_juso, wj_bunji FROM wj WHERE  {Decryptsql("wj_jumin", "")} = '{MySqlHelper.EscapeString(If(reJumin, ""))}'  "
                 dt = My_SELECT(myCon, sql, WSREC.DBDir)
                 If dt.Rows.Count <> 0 Then
                     .patntChartId = dt.Rows(0)("wj_chart")
                     ' Stored numbers are brought to digits only: 12 characters "010-123-4567"
                     ' gives "0101234567", 13 characters "010-1234-5678" gives "01012345678". Other
                     ' formats leave rePhone empty, so the comparison below always rewrites the
-                    ' phone.
+                    ' phone, unless the request sends none.
                     If IsNumeric(dt.Rows(0)("wj_hptel")) Then
                         rePhone = dt.Rows(0)("wj_hptel")
                     ElseIf Len(dt.Rows(0)("wj_hptel")) = 12 Then
@@ -198,7 +198,7 @@ Partial Public Class clsGDbroker
                     ElseIf Len(dt.Rows(0)("wj_hptel")) = 13 Then
                         rePhone = Left(dt.Rows(0)("wj_hptel"), 3) & Mid(dt.Rows(0)("wj_hptel"), 5, 4) & Mid(dt.Rows(0)("wj_hptel"), 10, 4)
                     End If
-                    If .cellphone <> rePhone Then
+                    If .cellphone <> "" AndAlso .cellphone <> rePhone Then
                         sql = $" UPDATE wj SET wj_hptel = '{MySqlHelper.EscapeString(If(.cellphone, ""))}' WHERE wj_chart = '{MySqlHelper.EscapeString(If(.patntChartId, ""))}' "
                         My_EXECUTE(myCon, sql, WSREC.DBDir)
                     End If

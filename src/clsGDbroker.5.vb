@@ -21,6 +21,23 @@ Partial Public Class clsGDbroker
     End Function
 
     ''' <summary>
+    ''' Runs sql on the chart database with values bound in order to @p0, @p1, ..., so that text
+    ''' from a request stays a value; Nothing is bound as "". Gives the rows sql reads, if any.
+    ''' </summary>
+    Private Shared Function ChartQuery(sql As String, ParamArray values() As Object) As DataTable
+        If myCon.State <> ConnectionState.Open Then myCon.Open()
+        myCon.ChangeDatabase(WSREC.DBDir)
+        Dim table As New DataTable
+        Using adapter As New MySqlDataAdapter(sql, myCon)
+            For i = 0 To values.Length - 1
+                adapter.SelectCommand.Parameters.AddWithValue("@p" & i, If(values(i), ""))
+            Next
+            adapter.Fill(table)
+        End Using
+        Return table
+    End Function
+
+    ''' <summary>
     ''' Returns True only when the app accepts the reply (code 200) or the cancel notice is sent
     ''' without an exception. When no visit row matches, it returns False.
     ''' </summary>
@@ -241,7 +258,7 @@ Partial Public Class clsGDbroker
                     End If
                 End If
                 '굿닥 CellPhoneNumber
-                If _jupsuRequest.cellphone <> ChkPhone Then
+                If _jupsuRequest.cellphone <> "" AndAlso _jupsuRequest.cellphone <> ChkPhone Then
                     ' The app's phone is stored exactly as received, not in digits-only form.
                     Sql = String.Format(" UPDATE wj SET wj_hptel = '{0}' WHERE wj_chart = '{1}' ", SqlEscape(_jupsuRequest.cellphone), SqlEscape(chart))
                     My_EXECUTE(myCon, Sql, WSREC.DBDir)
@@ -268,7 +285,7 @@ Partial Public Class clsGDbroker
         Dim rtn As Boolean
         Dim Sql As String
         '핸드폰 주소
-        If Not (_jupsuRequest.cellphone = "" And _jupsuRequest.addr = "") Then
+        If Not (Trim(_jupsuRequest.cellphone) = "" And Trim(_jupsuRequest.addr) = "") Then
             Sql = " UPDATE wj SET "
             If Trim(_jupsuRequest.cellphone) <> "" And Trim(_jupsuRequest.addr) <> "" Then      '핸드폰 주소
                 Sql = Sql & String.Format(" wj_hptel = '{0}', wj_juso = '{1}', wj_bunji = '{2}' ",

@@ -49,8 +49,8 @@ Partial Public Class clsGDbroker
             yksaup = JinchalSaupSeek(jinchal, ykymd)
         End If
 
-        sql = String.Format(" SELECT wj_etc14 FROM wj WHERE wj_chart = '{0}' ", Chart)
-        dJd = My_SELECT(myCon, sql, WSREC.DBDir)
+        sql = " SELECT wj_etc14 FROM wj WHERE wj_chart = @p0 "
+        dJd = ChartQuery(sql, Chart)
 
         Dim grandParent As Boolean
 
@@ -67,25 +67,27 @@ Partial Public Class clsGDbroker
 
         dJd = Nothing
 
-        Sql = String.Format(" SELECT * FROM jd 
-                 WHERE jd_chart = '{0}'
-                 AND jd_jinchal = '{1}'
-                 AND jd_yuhyung = '{2}'
+        Sql = " SELECT * FROM jd 
+                 WHERE jd_chart = @p0
+                 AND jd_jinchal = @p1
+                 AND jd_yuhyung = @p2
                  AND jd_check < '4' 
                  AND jd_check <> '2'
-                 AND jd_ymd = DATE_FORMAT(now(), '%Y%m%d') ", Chart, jinchal, Yuhyung)
-        dJd = My_SELECT(myCon, Sql, WSREC.DBDir)
+                 AND jd_ymd = DATE_FORMAT(now(), '%Y%m%d') "
+        dJd = ChartQuery(Sql, Chart, jinchal, Yuhyung)
         If dJd.Rows.Count = 0 Then
-            Sql = String.Format(" SELECT * FROM yk
+            Sql = " SELECT * FROM yk
                      WHERE yk_ykymd =  DATE_FORMAT(now(), '%Y%m%d') 
-                     AND yk_chart = '{0}'
+                     AND yk_chart = @p0
                      AND yk_dc <> '1'
-                     AND yk_check <> '1' ",
-                     Chart)
-            dYk = My_SELECT(myCon, Sql, WSREC.DBDir)
+                     AND yk_check <> '1' "
+            dYk = ChartQuery(Sql, Chart)
             If dYk.Rows.Count <> 0 Then
+                ' The booking in this room, else the first one, gives the reception id below.
+                Dim ykRow As DataRow = dYk.Rows(0)
                 For i = 0 To dYk.Rows.Count - 1
                     If (jinchal = dYk.Rows(i)("yk_jinchal")) = True Then
+                        ykRow = dYk.Rows(i)
                         Jinchal_HIS = jinchal
                         If yktime14 = "" Then
                             yktime14 = dYk.Rows(i)("yk_yktime")
@@ -104,21 +106,19 @@ Partial Public Class clsGDbroker
                 If Jinchal_HIS = jinchal And jinchal_Code = Kwamok_Code Then
                     '**<과  ,   진찰실   모두 동일 >**
                     '--------yk에 있는 항목 체크 1 로 해야 한다. 
-                    Sql = String.Format(" UPDATE yk SET yk_check = '1', yk_dc = '1'
-                             WHERE yk_chart = '{0}'
+                    Sql = " UPDATE yk SET yk_check = '1', yk_dc = '1'
+                             WHERE yk_chart = @p0
                              AND yk_ykymd = DATE_FORMAT(now(), '%Y%m%d') 
-                             AND yk_jinchal = '{1}' ",
-                         Chart, jinchal)
-                    My_EXECUTE(myCon, Sql, WSREC.DBDir)
+                             AND yk_jinchal = @p1 "
+                    ChartQuery(Sql, Chart, jinchal)
                     ykchange = 0
                 ElseIf Jinchal_HIS <> jinchal And jinchal_Code = Kwamok_Code Then
                     '**<과  모두  동일      , 진찰실  이동 >**   HIS우선  수용
-                    Sql = String.Format(" UPDATE yk SET yk_check = '1', yk_dc = '1' 
-                             WHERE yk_chart = '{0}'
+                    Sql = " UPDATE yk SET yk_check = '1', yk_dc = '1' 
+                             WHERE yk_chart = @p0
                              AND yk_ykymd = DATE_FORMAT(now(), '%Y%m%d') 
-                             AND yk_jinchal = '{1}' ",
-                         Chart, Jinchal_HIS)
-                    My_EXECUTE(myCon, Sql, WSREC.DBDir)
+                             AND yk_jinchal = @p1 "
+                    ChartQuery(Sql, Chart, Jinchal_HIS)
                     jinchal = Jinchal_HIS
                     ykchange = 1
 
@@ -128,14 +128,14 @@ Partial Public Class clsGDbroker
                 End If
 
                 If Trim(newjupsuId) <> "" Then
-                    If Trim(dYk.Rows(0)("yk_etc9") & "") <> "" Then
-                        _jupsuRequest.chartReceptnResultId1 = Trim(dYk.Rows(0)("yk_etc9") & "")
+                    If Trim(ykRow("yk_etc9") & "") <> "" Then
+                        _jupsuRequest.chartReceptnResultId1 = Trim(ykRow("yk_etc9") & "")
                     Else
                         _jupsuRequest.chartReceptnResultId1 = newjupsuId
                     End If
                 Else
-                    If Trim(dYk.Rows(0)("yk_etc9") & "") <> "" Then
-                        _jupsuRequest.chartReceptnResultId1 = Trim(dYk.Rows(0)("yk_etc9") & "")
+                    If Trim(ykRow("yk_etc9") & "") <> "" Then
+                        _jupsuRequest.chartReceptnResultId1 = Trim(ykRow("yk_etc9") & "")
                     Else
                         If YkTime <> "" Then
                             _jupsuRequest.chartReceptnResultId1 = _jupsuRequest.patntChartId + "a" + ykymd + "a" + YkTime
@@ -157,16 +157,16 @@ Partial Public Class clsGDbroker
             End If
 
             parem_etc3 = Replace(NaiGaesan2(Format(Date.Now, "yyyyMMdd"), Jumin, parem_supple), " ", "")
-            sql = String.Format(" REPLACE INTO jd
+            ' The values are bound at the end: @p0 to @p13 here, @p14 to @p17 below.
+            sql = " REPLACE INTO jd
                          (jd_ymd, jd_time, jd_chart, jd_jinchal, jd_saup, jd_check, jd_suname, 
                           jd_jumin, jd_sex, jd_nai, jd_boryu, jd_yuhyung, jd_chymd, jd_sayu, jd_username,
                           jd_er, jd_chojae, jd_gongsang, jd_yewe, jd_qualify, jd_revisit, 
                           jd_etc1, jd_etc2, jd_etc3, jd_etc4, jd_etc6, jd_etc9, jd_etc10, jd_etc12 )
                          VALUES ( 
-                          DATE_FORMAT(now(), '%Y%m%d'), '{0}', '{1}', '{2}', '{3}', '0', '{4}',
-                          '', '{5}', '{6}', '0', '{7}', '{8}', '{9}', 'goodoc', 
-                          '{10}', '{11}', '{12}', '{13}', ",
-                   yktime14, Chart, jinchal, yksaup, Suname, parem_supple, parem_etc3, Yuhyung, Chymd, Sayu, ErChk, Chojae, Gongsang, Yewe)
+                          DATE_FORMAT(now(), '%Y%m%d'), @p0, @p1, @p2, @p3, '0', @p4,
+                          '', @p5, @p6, '0', @p7, @p8, @p9, 'goodoc', 
+                          @p10, @p11, @p12, @p13, "
 
 
             'TODAY에서 접수 시 조제구분는 WSREC.Setup61 에서 Y이면  Setup20 에서 처방요청YH//ZH 진찰실과 같으면 'N'으로 
@@ -181,7 +181,7 @@ Partial Public Class clsGDbroker
                 sql = sql & " 'Y', "
             End If
 
-            sql = sql & String.Format(" 'Y', '{0}', '', '{1}', '', '1', '{2}', '{3}', ", Kwamok2, examIndex, _jupsuRequest.chartReceptnResultId1, _jupsuRequest.endpoint)
+            sql = sql & " 'Y', @p14, '', @p15, '', '1', @p16, @p17, "
             If _jupsuRequest.endpoint = "A" Then    '--구글AI에서 접수를 올 경우
                 If ykDirect Then        '-- yk_ins 모듈을 통해서 바로 접수 처리가 된 경우  HIS에서 수동접수비처리한다.
                     sql = sql & " '1') "
@@ -191,7 +191,8 @@ Partial Public Class clsGDbroker
             Else   '--일반 GD접
                 sql = sql & " '1') "
             End If
-            My_EXECUTE(myCon, sql, WSREC.DBDir)
+            ChartQuery(sql, yktime14, Chart, jinchal, yksaup, Suname, parem_supple, parem_etc3, Yuhyung, Chymd, Sayu, ErChk, Chojae, Gongsang, Yewe,
+                       Kwamok2, examIndex, _jupsuRequest.chartReceptnResultId1, _jupsuRequest.endpoint)
 
             If ykDirect = True Then
                 JupsuOK = True

@@ -291,6 +291,8 @@ Partial Public Class clsGDbroker
                     sw.WriteLine(String.Format("[{0}] - Gubun : {1}", DateTime.Now, ssGubun) + vbCrLf +
                              String.Format("Request : {0}", sconvert))
                 End Using
+                ' A request that can't be read is only logged.
+                Exit Sub
             End Try
 
             Select Case jReadGD

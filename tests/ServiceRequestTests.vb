@@ -10,6 +10,7 @@ Public Class ServiceRequestTests
     Public Sub LookupFindsPatientsByCellphoneInEitherFormOrByResidentNumber()
         Reset()
         Patient("00000002", "01012345678", "9202022345678", "wj_suname", "김영희", "wj_sex", "F")
+        Exec("DELETE FROM bh WHERE bh_chart = @p0", "00000002")
         broker.GoodocCallBack(Request(0, "jobId", "p1", "cellphone", "01012345678"))
         broker.GoodocCallBack(Request(0, "jobId", "p2", "cellphone", "null", "regNum", "9202022345678"))
         broker.GoodocCallBack(Request(0, "jobId", "p3", "cellphone", "01099999999"))
@@ -23,12 +24,12 @@ Public Class ServiceRequestTests
         Assert.Empty(replies(2)("result")("patntList"))
     End Sub
 
-    Private Shared Function CheckIn(jobId As String, chartNo As String, residentNo As String) As String
+    Private Shared Function CheckIn(jobId As String, chartNo As String, residentNo As String, Optional cellphone As String = "01055556666") As String
         Return Request(100, "jobId", jobId, "hospitalNo", "12345678", "patntChartId", chartNo, "endpoint", "G",
-                       "cellphone", "01055556666", "regNum", residentNo, "name", "홍길동", "addr", "부산", "addrDetail", "1층",
+                       "cellphone", cellphone, "regNum", residentNo, "name", "홍길동", "addr", "부산", "addrDetail", "1층",
                        "zip", "54321", "roomCode", "01", "roomNm", "내과1", "deptCode", "7", "deptNm", "내과",
                        "doctrCode", "11111", "doctrNm", "김의사", "etcPurpose", "",
-                       "comPurposeList", New JArray(New JObject From {{"purpose1", "감기"}}))
+                       "comPurposeList", New JArray(New JObject From {{"purpose1", "어제부터 '감기'"}}))
     End Function
 
     <Fact>
@@ -41,7 +42,7 @@ Public Class ServiceRequestTests
         Dim receipt = CStr(reply("result")("chartReceptnResultId1"))
         Assert.StartsWith(Chart & "a" & Today & "a", receipt)
         Assert.Equal({"7", "01"}, {CStr(reply("result")("deptCode")), CStr(reply("result")("roomCode"))})
-        Assert.Equal({"01", "0", "01", "G / 감기", "M"}, Fields("SELECT jd_jinchal, jd_check, jd_yuhyung, jd_sayu, jd_sex FROM jd WHERE jd_etc9 = @p0", receipt))
+        Assert.Equal({"01", "0", "01", "G / 어제부터 '감기'", "M"}, Fields("SELECT jd_jinchal, jd_check, jd_yuhyung, jd_sayu, jd_sex FROM jd WHERE jd_etc9 = @p0", receipt))
         Assert.Equal({receipt}, SentOne(104)("patntReceptnList").Select(Function(p) CStr(p("chartReceptnResultId1"))))
         Assert.Equal({"01055556666", "부산", "1층", "54321"}, Fields("SELECT wj_hptel, wj_juso, wj_bunji, wj_post FROM wj WHERE wj_chart = @p0", Chart))
         Assert.Equal({"1", "1"}, {Value("SELECT COUNT(*) FROM wjlog"), Value("SELECT COUNT(*) FROM bhlog")})
@@ -51,7 +52,8 @@ Public Class ServiceRequestTests
     Public Sub CheckInRefusesAnUnknownPatientASecondCheckInAndAnAdmittedPatient()
         Reset()
         broker.GoodocCallBack(CheckIn("c1", "", "0000000000000"))
-        broker.GoodocCallBack(CheckIn("c2", "", Jumin))
+        broker.GoodocCallBack(CheckIn("c2", "", Jumin, ""))
+        Assert.Equal("010-1234-5678", Value("SELECT wj_hptel FROM wj"))
         broker.GoodocCallBack(CheckIn("c3", Chart, ""))
         Exec("DELETE FROM jd")
         Row("it", "it_chart", Chart, "it_ibymd", Today, "it_gubun", "1")
@@ -78,7 +80,7 @@ Public Class ServiceRequestTests
     End Sub
 
     Private Shared Function Booking(jobId As String, chartNo As String, residentNo As String, reserveDttm As String) As String
-        Return Request(200, "jobId", jobId, "hospitalNo", "12345678", "patntChartId", chartNo, "cellphone", "01012345678",
+        Return Request(200, "jobId", jobId, "hospitalNo", "12345678", "patntChartId", chartNo,
                        "regNum", residentNo, "name", "홍길동", "roomCode", "01", "roomNm", "내과1", "deptCode", "7",
                        "deptNm", "내과", "doctrCode", "11111", "doctrNm", "김의사", "etcPurpose", "지인", "reserveDttm", reserveDttm,
                        "comPurposeList", New JArray(New JObject From {{"purpose1", "A"}, {"purpose2", "B"}}, New JObject From {{"purpose1", "C"}}))
@@ -102,7 +104,8 @@ Public Class ServiceRequestTests
     Public Sub BookingRefusesAnUnknownPatientAndASecondBookingInTheRoomThatDay()
         Reset()
         broker.GoodocCallBack(Booking("b1", "", "0000000000000", "2027-01-05T20:30:00.000Z"))
-        broker.GoodocCallBack(Booking("b2", Chart, "", "2027-01-05T20:30:00.000Z"))
+        broker.GoodocCallBack(Booking("b2", "", Jumin, "2027-01-05T20:30:00.000Z"))
+        Assert.Equal("010-1234-5678", Value("SELECT wj_hptel FROM wj"))
         broker.GoodocCallBack(Booking("b3", Chart, "", "2027-01-06T01:00:00.000Z"))
         Assert.Equal({"b1/205", "b2/200", "b3/201"}, Codes(201))
         Assert.Equal("1", Value("SELECT COUNT(*) FROM yk"))
@@ -123,6 +126,7 @@ Public Class ServiceRequestTests
     <Fact>
     Public Sub VisitConfirmTurnsTodaysBookingIntoAReceptionAndResendsTheOpenOnesQueue()
         Reset()
+        Row("yk", "yk_chart", Chart, "yk_ykymd", Today, "yk_yktime", "080000", "yk_jinchal", "02", "yk_check", "0", "yk_etc9", Chart & "a" & Today & "a080000789")
         Dim booked = Chart & "a" & Today & "a100000123"
         Row("yk", "yk_chart", Chart, "yk_ykymd", Today, "yk_yktime", "100000", "yk_jinchal", "01", "yk_suname", "홍길동",
             "yk_sayu", "허리", "yk_check", "0", "yk_etc6", "1", "yk_etc9", booked)
@@ -143,7 +147,7 @@ Public Class ServiceRequestTests
     End Sub
 
     <Fact>
-    Public Sub EchoDoesNothingAndTextThatIsNotJsonIsLogged()
+    Public Sub EchoDoesNothingAndARequestThatCannotBeReadIsLogged()
         Reset()
         Dim log = Path.Combine(pelnodexModCommon.modCommon.BasePath, "gdErrLog", "gdErrLog_" & Today & ".txt")
         File.Delete(log)
@@ -152,5 +156,7 @@ Public Class ServiceRequestTests
         Assert.False(File.Exists(log))
         broker.GoodocCallBack("보내기 실패")
         Assert.Contains("Request : 보내기 실패", File.ReadAllText(log))
+        broker.GoodocCallBack("{""eventId"":""x""}")
+        Assert.Contains("Request : {""eventId"":""x""}", File.ReadAllText(log))
     End Sub
 End Class
