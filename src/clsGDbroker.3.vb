@@ -133,9 +133,8 @@ Partial Public Class clsGDbroker
             gdl_sendresponse(ustrRequestParam, length5)
             Return False
         Else
-            ' The cancel matches on date, chart and 6-digit time, not on yk_etc9, so every row of
-            ' that chart at that date and time is marked yk_dc = '1'. The booking queries skip
-            ' rows with yk_dc = '1'.
+            ' The cancel matches on date, chart, 6-digit time and yk_etc9, so only the booking found
+            ' above is marked yk_dc = '1'. The booking queries skip rows with yk_dc = '1'.
             Query = String.Format(" UPDATE yk SET 
                  yk_canceluser = 'goodoc',
                  yk_dc = '1',
@@ -143,7 +142,8 @@ Partial Public Class clsGDbroker
                  yk_cancelcert = ''
                  WHERE yk_ykymd = '{0}' 
                  AND yk_chart = '{1}'
-                 AND yk_yktime = '{2}' ", MySqlHelper.EscapeString(ykYmd), MySqlHelper.EscapeString(chart), MySqlHelper.EscapeString(ykTime))
+                 AND yk_yktime = '{2}'
+                 AND yk_etc9 = '{3}' ", MySqlHelper.EscapeString(ykYmd), MySqlHelper.EscapeString(chart), MySqlHelper.EscapeString(ykTime), MySqlHelper.EscapeString(yeyakId))
             My_EXECUTE(myCon, Query, WSREC.DBDir)
 
             ' GDyeyak true means the service asked for the cancel, so only a 203 reply is sent.

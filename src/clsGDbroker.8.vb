@@ -48,10 +48,11 @@ Partial Public Class clsGDbroker
 
             sql = " SELECT kt_myung FROM kt where kt_code = 16" & jdDt.Rows(0).Item("jd_etc1") & ""
             kt_dt = My_SELECT(myCon, sql, WSREC.DBDir)
-            ' With no kt row, deptNm keeps the value from the previous call because
-            ' RoomChangeState is a field.
+            ' With no kt row, deptNm is empty.
             If kt_dt.Rows.Count <> 0 Then
                 RoomChangeState.deptNm = kt_dt.Rows(0).Item("kt_myung")
+            Else
+                RoomChangeState.deptNm = ""
             End If
 
             RoomChangeState.doctrCode = jdDt.Rows(0).Item("doctor_meonheo")
@@ -130,9 +131,9 @@ Partial Public Class clsGDbroker
     ''' <summary>
     ''' The type argument picks the record source. 200 copies _yeyakRequest, 110 reads yk or jd
     ''' depending on YJgubun, and 1080 and 1081 read jd rows with jd_check '3' or '2'. StatusState
-    ''' is a field, so when no case matches or the query finds no row, the event is still sent with
-    ''' values left from the previous call. Returns True whenever gdl_sendrequestparam does not
-    ''' throw; the reply does not affect the result.
+    ''' starts empty on each call, so when no case matches or the query finds no row, the event is
+    ''' still sent, without room, doctor or department. Returns True when gdl_sendrequestparam
+    ''' returns 200; the reply does not affect the result.
     ''' </summary>
     Public Function GDsangtaeChg(status As String, JupsuId As String, type As Integer, Optional YJgubun As Integer = 0, Optional ByRef newJupsuId As String = "") As Boolean
         Dim sql As String
@@ -143,6 +144,7 @@ Partial Public Class clsGDbroker
 
         Dim jobId As Text.StringBuilder = New Text.StringBuilder(1024)
         gdl_getjobid(jobId, 200)
+        StatusState = New GDSangTae
         StatusState.JobId = jobId.ToString
 
         Select Case type
@@ -173,8 +175,7 @@ Partial Public Class clsGDbroker
                         dt = My_SELECT(myCon, sql, WSREC.DBDir)
                         If dt.Rows.Count <> 0 Then
                             ' The doctorInfo list is read as room name, doctor code, doctor name,
-                            ' then department code. Fewer than four parts throws here, outside the
-                            ' Try, so nothing is sent.
+                            ' then department code.
                             Dim JP = Split(doctorInfo(dt.Rows(0).Item("yk_jinchal")), ",")
 
                             StatusState.deptCode = deptCodeToGoodoc("16" & JP(3))
@@ -314,9 +315,8 @@ Partial Public Class clsGDbroker
             'psRecv 버퍼 크기가 부족할 경우 Insufficient buffer error  -4 에러가 반환된다.
             Dim psRecv As Text.StringBuilder = New Text.StringBuilder(2048)
             Dim pnRecv As UInt32 = 2048
-            gdl_sendrequestparam(psSend, ByteSizeJson, psRecv, pnRecv)
+            GDsangtaeChg = gdl_sendrequestparam(psSend, ByteSizeJson, psRecv, pnRecv).ToInt32() = 200
             psRecv.ToString()
-            GDsangtaeChg = True
         Catch ex As Exception
             Msg(ex.Message, MessageBoxButtons.OK, 1, "")
             GDsangtaeChg = False

@@ -452,7 +452,8 @@ Partial Public Class clsGDbroker
             Dim deptCode As String = Dt_Seek.Rows(0)("doctor_kwamok")
             doctorInfo = roomNm & "," & licenseNo & "," & doctorNm & "," & deptCode
         Else
-            doctorInfo = ""
+            ' The same four fields, empty, so that callers may read each of them.
+            doctorInfo = ",,,"
         End If
 
     End Function

@@ -24,7 +24,7 @@ Public Class frmGDbroker
                         gdTimer.Start()
                         clsGDbroker.initSend()
                     Catch ex As Exception
-
+                        pb_con.Image = ConX
                     End Try
 
                 End If

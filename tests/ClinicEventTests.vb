@@ -28,9 +28,10 @@ Public Class ClinicEventTests
             "gdsd_jtime", "090000", "gdsd_status", "OLD", "gdsd_etc1", "", "gdsd_etc2", "", "gdsd_etc3", "", "gdsd_etc4", "", "gdsd_etc5", "")
         broker.Goodoc_DataInput(0, inRoom, Chart, "01", "Q01")
         broker.Goodoc_DataInput(1, booked, Chart, "02", "K01")
+        broker.Goodoc_DataInput(0, Chart & "a" & Today & "a120000333", Chart, "01", "Q02")
         broker.gdSendDataConfirm()
         broker.gdSendDataConfirm()
-        Assert.Equal({inRoom & "/Q01/01/7", booked & "/K01/02/11"}, Sent(108).Select(Function(j) j("receptionUpdateDto")).
+        Assert.Equal({inRoom & "/Q01/01/7", booked & "/K01/02/11", Chart & "a" & Today & "a120000333/Q02//"}, Sent(108).Select(Function(j) j("receptionUpdateDto")).
                      Select(Function(d) $"{d("chartReceptnResultId1")}/{d("status")}/{d("roomCode")}/{d("deptCode")}"))
         Assert.Equal({"0", "1", "1"}, Enumerable.Range(1, 3).Select(Function(i) Value("SELECT gdsd_sendconfirm FROM gdsenddata WHERE gdsd_auto = @p0", i)))
     End Sub
@@ -85,12 +86,15 @@ Public Class ClinicEventTests
         Row("jd", "jd_ymd", Today, "jd_time", "090000", "jd_chart", "00000002", "jd_jinchal", "01", "jd_check", "0", "jd_etc1", "01", "jd_etc9", first)
         Row("jd", "jd_ymd", Today, "jd_time", "080000", "jd_chart", Chart, "jd_jinchal", "01", "jd_check", "0", "jd_etc1", "01", "jd_etc9", earlier)
         Row("jd", "jd_ymd", Today, "jd_time", "110000", "jd_chart", Chart, "jd_jinchal", "02", "jd_check", "0", "jd_etc1", "05", "jd_etc9", latest)
+        Row("jd", "jd_ymd", Today, "jd_time", "120000", "jd_chart", "00000002", "jd_jinchal", "03", "jd_check", "0", "jd_etc1", "01", "jd_etc9", "noDoctor")
         broker.Goodoc_DataInput(104, "", "", "01", "")
+        broker.Goodoc_DataInput(104, "", "", "03", "")
         broker.Goodoc_DataInput(106, "", Chart, "", "진료중")
         broker.gdSendDataConfirm()
-        Dim queue = SentOne(104)
-        Assert.Equal({"01", "7", "11111"}, Picked(queue, "roomCode", "deptCode", "doctrCode"))
-        Assert.Equal({earlier, first}, queue("patntReceptnList").Select(Function(p) CStr(p("chartReceptnResultId1"))))
+        Dim queues = Sent(104)
+        Assert.Equal({"01", "7", "11111"}, Picked(queues(0), "roomCode", "deptCode", "doctrCode"))
+        Assert.Equal({earlier, first}, queues(0)("patntReceptnList").Select(Function(p) CStr(p("chartReceptnResultId1"))))
+        Assert.Equal({"03", "", "내과", "noDoctor"}, Picked(queues(1), "roomCode", "doctrCode", "deptNm").Append(CStr(queues(1)("patntReceptnList")(0)("chartReceptnResultId1"))))
         Assert.Equal({latest, "02", "정형1", "11", "정형외과", "22222", "진료중"},
                      Picked(SentOne(106)("receptionUpdateDto"), "chartReceptnResultId1", "roomCode", "roomNm", "deptCode", "deptNm", "doctrCode", "status"))
     End Sub
