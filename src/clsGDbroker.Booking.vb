@@ -108,7 +108,7 @@ Partial Public Class clsGDbroker
         Query = String.Format(" SELECT * FROM yk
                  WHERE yk_chart = '{0}' 
                  AND yk_etc9 = '{1}' 
-                 AND yk_check <> '1' ", MySqlHelper.EscapeString(chart), MySqlHelper.EscapeString(yeyakId))
+                 AND yk_check <> '1' ", SqlEscape(chart), SqlEscape(yeyakId))
 
         Dim yeyakTable As DataTable
         yeyakTable = My_SELECT(myCon, Query, WSREC.DBDir)
@@ -143,7 +143,7 @@ Partial Public Class clsGDbroker
                  WHERE yk_ykymd = '{0}' 
                  AND yk_chart = '{1}'
                  AND yk_yktime = '{2}'
-                 AND yk_etc9 = '{3}' ", MySqlHelper.EscapeString(ykYmd), MySqlHelper.EscapeString(chart), MySqlHelper.EscapeString(ykTime), MySqlHelper.EscapeString(yeyakId))
+                 AND yk_etc9 = '{3}' ", SqlEscape(ykYmd), SqlEscape(chart), SqlEscape(ykTime), SqlEscape(yeyakId))
             My_EXECUTE(myCon, Query, WSREC.DBDir)
 
             ' GDyeyak true means the service asked for the cancel, so only a 203 reply is sent.
@@ -268,7 +268,7 @@ Partial Public Class clsGDbroker
                  AND a.yk_yktime = '{1}'
                  AND a.yk_jinchal = '{2}'
                  AND a.yk_chart = '{3}'
-                 AND a.yk_dc <> '1' ", MySqlHelper.EscapeString(If(ykYmd, "")), MySqlHelper.EscapeString(If(ykTime, "")), MySqlHelper.EscapeString(If(ykJinchal, "")), MySqlHelper.EscapeString(If(chart, "")))
+                 AND a.yk_dc <> '1' ", SqlEscape(ykYmd), SqlEscape(ykTime), SqlEscape(ykJinchal), SqlEscape(chart))
 
         Dim yeyakTable As DataTable
         yeyakTable = My_SELECT(myCon, Query, WSREC.DBDir)
@@ -477,7 +477,7 @@ Partial Public Class clsGDbroker
                  WHERE yk_ykymd = '{0}'
                  AND yk_jinchal = '{1}'
                  AND yk_chart = '{2}'
-                 AND yk_dc <> '1' ", MySqlHelper.EscapeString(ykYmd), MySqlHelper.EscapeString(If(.roomCode, "")), MySqlHelper.EscapeString(If(_yeyakRequest.patntChartId, "")))
+                 AND yk_dc <> '1' ", SqlEscape(ykYmd), SqlEscape(.roomCode), SqlEscape(_yeyakRequest.patntChartId))
             Dim yekTable As DataTable
             yekTable = My_SELECT(myCon, Query, WSREC.DBDir)
             If Not yekTable.Rows.Count = 0 Then
@@ -519,10 +519,10 @@ Partial Public Class clsGDbroker
                       NULL, '', '{0}', '{1}', '{2}', '{3}', '{4}', 
                       '', DATE_FORMAT(now(),'%Y%m%d'), DATE_FORMAT(now(),'%H%i%s'), '{5}',
                       '', '', '{6}', '0', 'goodoc', '', '', '', '', '1', '{7}' ) ",
-                      MySqlHelper.EscapeString(If(_yeyakRequest.patntChartId, "")), MySqlHelper.EscapeString(If(yukaCode, "")),
-                      MySqlHelper.EscapeString(ykYmd), MySqlHelper.EscapeString(yektime), MySqlHelper.EscapeString(If(_yeyakRequest.name, "")),
-                      MySqlHelper.EscapeString(If(.roomCode, "")), MySqlHelper.EscapeString(If(purposeConcat, "")),
-                      MySqlHelper.EscapeString(_yeyakRequest.chartReceptnResultId1))
+                      SqlEscape(_yeyakRequest.patntChartId), SqlEscape(yukaCode),
+                      SqlEscape(ykYmd), SqlEscape(yektime), SqlEscape(_yeyakRequest.name),
+                      SqlEscape(.roomCode), SqlEscape(purposeConcat),
+                      SqlEscape(_yeyakRequest.chartReceptnResultId1))
                 My_EXECUTE(myCon, Query, WSREC.DBDir)
 
                 Dim jsonReturn As String

@@ -20,7 +20,7 @@ Partial Public Class clsGDbroker
         sql = $" SELECT *, {Decryptsql("wj_jumin", "wjjumin")}, (SELECT CONCAT(bh_yuhyung, '|', IFNULL(bh_jongbl, ''), '|', IFNULL(bh_piboname, '')) FROM cs2002.bh
                  WHERE bh_wjauto = wj_auto AND bh_chart = wj_chart ORDER BY bh_chymd DESC LIMIT 1) bhinfo  FROM wj
                  WHERE wj_lymd >= '{Format(DateAdd(DateInterval.Year, -1, Today), "yyyyMMdd")}' 
-                 AND wj_chart = '{MySqlHelper.EscapeString(CStr(chart & ""))}' 
+                 AND wj_chart = '{SqlEscape(chart)}' 
                  GROUP BY wj_auto ORDER BY wj_lymd "
         dt = My_SELECT(myCon, sql, WSREC.DBDir)
         If dt.Rows.Count <> 0 Then
@@ -67,7 +67,7 @@ Partial Public Class clsGDbroker
         Dim chart As String = Left(jupsuID, 8)
         ' Matches only today's reservations for this ID that are not marked yk_dc = '1'.
         Dim sql As String = $" SELECT * FROM yk 
-                 WHERE yk_etc9 = '{MySqlHelper.EscapeString(If(jupsuID, ""))}' 
+                 WHERE yk_etc9 = '{SqlEscape(jupsuID)}' 
                  AND yk_dc <> '1' 
                  AND yk_ykymd = DATE_FORMAT(now(), '%Y%m%d') "
         Dim dt As DataTable = My_SELECT(myCon, sql, WSREC.DBDir)
@@ -183,7 +183,7 @@ Partial Public Class clsGDbroker
             If (.patntChartId = "" Or .patntChartId = "NULL") AndAlso (_jupsuRequest.regNum <> "" And _jupsuRequest.regNum <> "NULL") Then
                 reJumin = _jupsuRequest.regNum
                 Dim rePhone As String = ""
-                sql = $" SELECT wj_chart, wj_hptel, wj_juso, wj_bunji FROM wj WHERE  {Decryptsql("wj_jumin", "")} = '{MySqlHelper.EscapeString(If(reJumin, ""))}'  "
+                sql = $" SELECT wj_chart, wj_hptel, wj_juso, wj_bunji FROM wj WHERE  {Decryptsql("wj_jumin", "")} = '{SqlEscape(reJumin)}'  "
                 dt = My_SELECT(myCon, sql, WSREC.DBDir)
                 If dt.Rows.Count <> 0 Then
                     .patntChartId = dt.Rows(0)("wj_chart")
@@ -199,13 +199,13 @@ Partial Public Class clsGDbroker
                         rePhone = Left(dt.Rows(0)("wj_hptel"), 3) & Mid(dt.Rows(0)("wj_hptel"), 5, 4) & Mid(dt.Rows(0)("wj_hptel"), 10, 4)
                     End If
                     If .cellphone <> "" AndAlso .cellphone <> rePhone Then
-                        sql = $" UPDATE wj SET wj_hptel = '{MySqlHelper.EscapeString(If(.cellphone, ""))}' WHERE wj_chart = '{MySqlHelper.EscapeString(If(.patntChartId, ""))}' "
+                        sql = $" UPDATE wj SET wj_hptel = '{SqlEscape(.cellphone)}' WHERE wj_chart = '{SqlEscape(.patntChartId)}' "
                         My_EXECUTE(myCon, sql, WSREC.DBDir)
                     End If
                     ' The address is overwritten only when the request sends a non-empty address
                     ' that differs from the stored address or detail.
                     If .addr <> "" AndAlso (.addr <> dt.Rows(0)("wj_juso") Or .addrDetail <> dt.Rows(0)("wj_bunji")) Then
-                        sql = $" UPDATE wj SET wj_juso = '{MySqlHelper.EscapeString(If(.addr, ""))}', wj_bunji = '{MySqlHelper.EscapeString(If(.addrDetail, ""))}' WHERE wj_chart = '{MySqlHelper.EscapeString(If(.patntChartId, ""))}' "
+                        sql = $" UPDATE wj SET wj_juso = '{SqlEscape(.addr)}', wj_bunji = '{SqlEscape(.addrDetail)}' WHERE wj_chart = '{SqlEscape(.patntChartId)}' "
                         My_EXECUTE(myCon, sql, WSREC.DBDir)
                     End If
                 Else

@@ -14,7 +14,7 @@ Partial Public Class clsGDbroker
     ''' </summary>
     Public Sub wjlogSave0(ByVal chart As String, ByRef wjAuto As Integer)
         ' Only the first matching row is used below.
-        Dim qry As String = String.Format(" SELECT * FROM wj where wj_chart = '{0}'", MySqlHelper.EscapeString(If(chart, "")))
+        Dim qry As String = String.Format(" SELECT * FROM wj where wj_chart = '{0}'", SqlEscape(chart))
         Dim dt1 As DataTable = My_SELECT(myCon, qry, WSREC.DBDir)
 
         If dt1.Rows.Count = 0 Then
@@ -94,7 +94,7 @@ Partial Public Class clsGDbroker
                                             _wjRecord.wj_etc14, _wjRecord.wj_etc15}
         ' Only strings are escaped. wj_auto stays an Integer and goes in unquoted as {0}.
         For k As Integer = 0 To logArgs.Length - 1
-            If TypeOf logArgs(k) Is String Then logArgs(k) = MySqlHelper.EscapeString(CStr(logArgs(k)))
+            If TypeOf logArgs(k) Is String Then logArgs(k) = SqlEscape(logArgs(k))
         Next
 
         qry = Nothing

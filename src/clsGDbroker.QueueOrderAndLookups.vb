@@ -48,7 +48,7 @@ Partial Public Class clsGDbroker
                  AND jd_check = '0'
                  AND jd_ymd = DATE_FORMAT(now(), '%Y%m%d') 
                  AND jd_jinchal = '{0}' 
-                 ORDER BY jd_ymd, jd_time ", EscapeSqlText(Ejinchal))
+                 ORDER BY jd_ymd, jd_time ", SqlEscape(Ejinchal))
 
         dtjd1 = modCommon.My_SELECT(modCommon.myCon, query, modCommon.WSREC.DBDir)
 
@@ -308,7 +308,7 @@ Partial Public Class clsGDbroker
                  AND (( doctor_jungji = '' AND doctor_ymd <=  DATE_FORMAT(now(), '%Y%m%d') )
                  OR ( doctor_jungji <> '' AND doctor_ymd <=  DATE_FORMAT(now(), '%Y%m%d') 
                  AND doctor_jungji >=  DATE_FORMAT(now(), '%Y%m%d') )) 
-                 ORDER BY doctor_ymd DESC ", EscapeSqlText(jinchal))
+                 ORDER BY doctor_ymd DESC ", SqlEscape(jinchal))
         dtDoctor = modCommon.My_SELECT(modCommon.myCon, query, modCommon.WSREC.DBDir)
 
         If dtDoctor.Rows.Count <> 0 Then
@@ -328,7 +328,7 @@ Partial Public Class clsGDbroker
                  AND (( doctor_jungji = '' AND doctor_ymd <=  DATE_FORMAT(now(), '%Y%m%d') ) 
                  OR ( doctor_jungji <> '' AND doctor_ymd <=  DATE_FORMAT(now(), '%Y%m%d')
                  AND doctor_jungji >=  DATE_FORMAT(now(), '%Y%m%d')))
-                 ORDER BY doctor_ymd DESC ", EscapeSqlText(Jinchal))
+                 ORDER BY doctor_ymd DESC ", SqlEscape(Jinchal))
 
         dtDoctor = modCommon.My_SELECT(modCommon.myCon, query, modCommon.WSREC.DBDir)
 
@@ -352,7 +352,7 @@ Partial Public Class clsGDbroker
         myQuery = String.Format(" SELECT it_ibymd FROM it
                  WHERE it_chart = '{0}' 
                  AND it_ibymd <= '{1}' 
-                 and (it_gubun <> '2' OR (it_gubun = '2' AND it_teymd >= '{2}' ))", EscapeSqlText(Chart), EscapeSqlText(Ymd), EscapeSqlText(Ymd))
+                 and (it_gubun <> '2' OR (it_gubun = '2' AND it_teymd >= '{2}' ))", SqlEscape(Chart), SqlEscape(Ymd), SqlEscape(Ymd))
 
         Dt_IT = modCommon.My_SELECT(modCommon.myCon, myQuery, modCommon.WSREC.DBDir)
         If Dt_IT.Rows.Count = 0 Then
@@ -377,7 +377,7 @@ Partial Public Class clsGDbroker
 
         ' doctor_kwamok must equal characters 3 and 4 of a kt_code that starts with "16"; for
         ' example, "1601" matches kwamok "01".
-        myQuery = myQuery & " FROM doctor a, kt b WHERE a.doctor_kwamok = substr(b.kt_code, 3, 2) and LEFT(kt_code, 2) = '16' AND kt_code = '" & EscapeSqlText(deptCode) & "' AND doctor_meonheo = '" & EscapeSqlText(doctorCode) & "' "
+        myQuery = myQuery & " FROM doctor a, kt b WHERE a.doctor_kwamok = substr(b.kt_code, 3, 2) and LEFT(kt_code, 2) = '16' AND kt_code = '" & SqlEscape(deptCode) & "' AND doctor_meonheo = '" & SqlEscape(doctorCode) & "' "
 
         myQuery = myQuery & " AND (( doctor_jungji = '' AND doctor_ymd <=  DATE_FORMAT(now(), '%Y%m%d') ) OR ( doctor_jungji <> '' AND doctor_ymd <=  DATE_FORMAT(now(), '%Y%m%d') AND doctor_jungji >=  DATE_FORMAT(now(), '%Y%m%d')))"
 
@@ -401,7 +401,7 @@ Partial Public Class clsGDbroker
         ' Only the most recent insurance row by bh_chymd is used.
         myQuery = String.Format(" SELECT bh_yuhyung FROM bh 
                  WHERE bh_chart = '{0}'
-                 ORDER BY bh_chymd DESC LIMIT 1", EscapeSqlText(chart))
+                 ORDER BY bh_chymd DESC LIMIT 1", SqlEscape(chart))
 
         Dt_Seek = modCommon.My_SELECT(modCommon.myCon, myQuery, modCommon.WSREC.DBDir)
 
@@ -418,7 +418,7 @@ Partial Public Class clsGDbroker
         Dim Dt_Seek As DataTable
 
         ' kt codes carry a "16" prefix that the caller's code does not include.
-        myQuery = String.Format(" SELECT kt_myung FROM kt where kt_code = '16{0}'", EscapeSqlText(jdetc1))
+        myQuery = String.Format(" SELECT kt_myung FROM kt where kt_code = '16{0}'", SqlEscape(jdetc1))
 
         Dt_Seek = modCommon.My_SELECT(modCommon.myCon, myQuery, modCommon.WSREC.DBDir)
 
@@ -441,7 +441,7 @@ Partial Public Class clsGDbroker
                 AND doctor_jungji >= DATE_FORMAT(now(), '%Y%m%d'))) 
                 AND doctor_etc3 <> '1'
                 AND doctor_code = '{0}'
-                order by doctor_code ", EscapeSqlText(doctorCode))
+                order by doctor_code ", SqlEscape(doctorCode))
 
         Dt_Seek = modCommon.My_SELECT(modCommon.myCon, myQuery, modCommon.WSREC.DBDir)
 
@@ -458,14 +458,6 @@ Partial Public Class clsGDbroker
 
     End Function
 
-    Private Function EscapeSqlText(value As String) As String
-        ' Nothing becomes an empty string, so the query matches rows with an empty value rather
-        ' than failing.
-        If value Is Nothing Then
-            Return ""
-        End If
-        Return MySqlHelper.EscapeString(value)
-    End Function
 
 
 End Class

@@ -31,7 +31,7 @@ Partial Public Class clsGDbroker
         ' Row 0 is today's latest appointment for the chart by jd_time. Rows with jd_check '4',
         ' doctors with doctor_etc3 '1', and doctors whose doctor_ymd to doctor_jungji range
         ' excludes today are skipped. The chart is escaped because it is quoted into the SQL.
-        sql = String.Format(sql, MySqlHelper.EscapeString(chart & ""))
+        sql = String.Format(sql, SqlEscape(chart))
 
 
         jdDt = My_SELECT(myCon, sql, WSREC.DBDir)
@@ -170,7 +170,7 @@ Partial Public Class clsGDbroker
                                  WHERE yk_etc9 = '{0}'
                                  AND yk_etc6 = '1'
                                  AND yk_dc <> '1'
-                                 AND yk_ykymd = DATE_FORMAT(now(), '%Y%m%d') ", MySqlHelper.EscapeString(JupsuId & ""))
+                                 AND yk_ykymd = DATE_FORMAT(now(), '%Y%m%d') ", SqlEscape(JupsuId))
 
                         dt = My_SELECT(myCon, sql, WSREC.DBDir)
                         If dt.Rows.Count <> 0 Then
@@ -190,7 +190,7 @@ Partial Public Class clsGDbroker
 
                             ' The flag is written before the event is sent, so it stays set even
                             ' if the send below fails. It covers every yk row with this yk_etc9.
-                            sql = String.Format(" UPDATE yk SET yk_etc7 = '1' WHERE yk_etc9 = '{0}' ", MySqlHelper.EscapeString(JupsuId & ""))
+                            sql = String.Format(" UPDATE yk SET yk_etc7 = '1' WHERE yk_etc9 = '{0}' ", SqlEscape(JupsuId))
                             My_EXECUTE(myCon, sql, WSREC.DBDir)
                         End If
 
@@ -200,7 +200,7 @@ Partial Public Class clsGDbroker
                         sql = String.Format(" SELECT * FROM jd 
                                  WHERE jd_etc9 = '{0}'
                                  AND jd_etc6 = '1'
-                                 AND jd_ymd = DATE_FORMAT(now(), '%Y%m%d') ", MySqlHelper.EscapeString(JupsuId & ""))
+                                 AND jd_ymd = DATE_FORMAT(now(), '%Y%m%d') ", SqlEscape(JupsuId))
 
                         dt = My_SELECT(myCon, sql, WSREC.DBDir)
                         If dt.Rows.Count <> 0 Then
@@ -215,7 +215,7 @@ Partial Public Class clsGDbroker
 
                             ' As with yk, jd_etc12 is set before the send and for every jd row
                             ' with this jd_etc9.
-                            sql = String.Format(" UPDATE jd SET jd_etc12 = '1' WHERE jd_etc9 = '{0}' ", MySqlHelper.EscapeString(JupsuId & ""))
+                            sql = String.Format(" UPDATE jd SET jd_etc12 = '1' WHERE jd_etc9 = '{0}' ", SqlEscape(JupsuId))
                             My_EXECUTE(myCon, sql, WSREC.DBDir)
                         End If
 
@@ -226,7 +226,7 @@ Partial Public Class clsGDbroker
                          WHERE jd_etc9 = '{0}'
                          AND jd_etc6 = '1'
                          AND jd_check= '3'
-                         AND jd_ymd = DATE_FORMAT(now(), '%Y%m%d') ", MySqlHelper.EscapeString(JupsuId & ""))
+                         AND jd_ymd = DATE_FORMAT(now(), '%Y%m%d') ", SqlEscape(JupsuId))
 
                 dt = My_SELECT(myCon, sql, WSREC.DBDir)
                 If dt.Rows.Count <> 0 Then
@@ -246,7 +246,7 @@ Partial Public Class clsGDbroker
                          WHERE jd_etc9 = '{0}'
                          AND jd_etc6 = '1'
                          AND jd_check= '2'
-                         AND jd_ymd = DATE_FORMAT(now(), '%Y%m%d') ", MySqlHelper.EscapeString(JupsuId & ""))
+                         AND jd_ymd = DATE_FORMAT(now(), '%Y%m%d') ", SqlEscape(JupsuId))
 
                 dt = My_SELECT(myCon, sql, WSREC.DBDir)
                 If dt.Rows.Count <> 0 Then

@@ -59,14 +59,6 @@ Partial Public Class clsGDbroker
         End With
     End Sub
 
-    ''' <summary>
-    ''' Nothing becomes an empty string, so the value always lands inside the quotes as ''.
-    ''' </summary>
-    Private Shared Function EscapeSql(ByVal value As String) As String
-        If value Is Nothing Then Return ""
-        Return MySqlHelper.EscapeString(value)
-    End Function
-
     Public Sub Goodoc_DataInput(ByVal Gubun As Integer, ByVal JupsuId As String, ByVal Chart As String, ByVal Jinchal As String, ByVal status As String, Optional yjgubun As Integer = 0, Optional ByVal SpecificDate As String = "")
         Dim SQL As String
         Dim GubunId As String = ""
@@ -92,14 +84,14 @@ Partial Public Class clsGDbroker
                  (gdsd_auto, gdsd_gubun, gdsd_jupsuid, gdsd_chart, gdsd_jinchal, gdsd_ymd, gdsd_jtime,
                   gdsd_status, gdsd_sendconfirm, gdsd_etc1, gdsd_etc2, gdsd_etc3, gdsd_etc4, gdsd_etc5)
                  VALUES (
-                 NULL, '{0}', '{1}', '{2}', '{3}',", Gubun, EscapeSql(JupsuId), EscapeSql(Chart), EscapeSql(Jinchal))
+                 NULL, '{0}', '{1}', '{2}', '{3}',", Gubun, SqlEscape(JupsuId), SqlEscape(Chart), SqlEscape(Jinchal))
 
         If Gubun = 200 Then
             SQL = SQL & String.Format(" '{0}', '{1}',
-                    '{2}', '0', '{3}', '{4}', '', '', '') ", EscapeSql(GubunIdS), EscapeSql(GubunId), EscapeSql(status), yjgubun, EscapeSql(SpecificDate))
+                    '{2}', '0', '{3}', '{4}', '', '', '') ", SqlEscape(GubunIdS), SqlEscape(GubunId), SqlEscape(status), yjgubun, SqlEscape(SpecificDate))
         Else
             SQL = SQL & String.Format(" DATE_FORMAT(Now(),'%Y%m%d'), '{0}',
-                    '{1}', '0', '{2}', '{3}', '', '', '') ", EscapeSql(GubunId), EscapeSql(status), yjgubun, EscapeSql(SpecificDate))
+                    '{1}', '0', '{2}', '{3}', '', '', '') ", SqlEscape(GubunId), SqlEscape(status), yjgubun, SqlEscape(SpecificDate))
         End If
         My_EXECUTE(myCon, SQL, WSREC.DBDir)
 
@@ -370,7 +362,7 @@ Partial Public Class clsGDbroker
                                  WHERE jd_chart = '{0}' 
                                  AND jd_ymd = '{1}'
                                  AND jd_time = '{2}'
-                                 AND jd_check = '0' ", EscapeSql(ks(0)), EscapeSql(ks(1)), EscapeSql(Left(ks(2), 6)))
+                                 AND jd_check = '0' ", SqlEscape(ks(0)), SqlEscape(ks(1)), SqlEscape(Left(ks(2), 6)))
                                 kd = My_SELECT(myCon, kdResult, WSREC.DBDir)
                                 If kd.Rows.Count <> 0 Then
                                     Dim jinchal As String = kd.Rows(0).Item("jd_jinchal")
