@@ -17,19 +17,17 @@ Partial Public Class clsGDbroker
     ''' </summary>
     Public Function YeyakChangeRequest(ByVal yeyakId As String, ByVal ChgYeyakYmd As String, ByVal ykJinchal As String) As Boolean
 
-        Dim Yekeys() As String
-        Yekeys = Split(yeyakId, "a")
         Dim yeyakYmd() As String
         yeyakYmd = Split(ChgYeyakYmd, "/")
         Dim ykJinchalSaup As String
         ykJinchalSaup = JinchalSaupSeek(ykJinchal, yeyakYmd(0))
-        Dim gmt_time As Date
+        Dim reserveTime As Date
 
         With _yeyakRequest
-            Dim JobId1 As New StringBuilder(1024)
-            Dim uiAuthKeySize As UInt32 = 200
-            gdl_getjobid(JobId1, uiAuthKeySize)
-            .JobId = JobId1.ToString()
+            Dim jobIdBuffer As New StringBuilder(1024)
+            Dim jobIdLength As UInt32 = 200
+            gdl_getjobid(jobIdBuffer, jobIdLength)
+            .JobId = jobIdBuffer.ToString()
 
             .hospitalNo = WKSREC(ykJinchalSaup).Yoyangno
 
@@ -40,14 +38,13 @@ Partial Public Class clsGDbroker
             .reserveDttm = Left(yeyakYmd(0), 4) & "-" & Mid(yeyakYmd(0), 5, 2) & "-" & Mid(yeyakYmd(0), 7, 2) &
                 " " & Left(yeyakYmd(1), 2) & ":" & Mid(yeyakYmd(1), 3, 2)
 
-            gmt_time = DateTime.ParseExact(_yeyakRequest.reserveDttm, "yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
+            reserveTime = DateTime.ParseExact(_yeyakRequest.reserveDttm, "yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
 
         End With
 
         Dim jsonReturn As String
         Dim myJson As Newtonsoft.Json.Linq.JObject = New Newtonsoft.Json.Linq.JObject()
 
-        jsonReturn = myJson.ToString     ' test용
         myJson.Add("eventId", 206)
         myJson.Add("jobId", _yeyakRequest.JobId)
         myJson.Add("hospitalNo", _yeyakRequest.hospitalNo)
@@ -57,26 +54,24 @@ Partial Public Class clsGDbroker
         myJson.Add("chartReceptnResultId4", "")
         myJson.Add("chartReceptnResultId5", "")
         myJson.Add("chartReceptnResultId6", "")
-        ' gmt_time has no time zone of its own, so ConvertTimeToUtc treats it as this machine's
+        ' reserveTime has no time zone of its own, so ConvertTimeToUtc treats it as this machine's
         ' local time. The milliseconds are always written as ".000".
-        myJson.Add("reserveDttm", Format(TimeZoneInfo.ConvertTimeToUtc(gmt_time), "yyyy-MM-ddTHH:mm:ss.000Z")) 'UTC
+        myJson.Add("reserveDttm", Format(TimeZoneInfo.ConvertTimeToUtc(reserveTime), "yyyy-MM-ddTHH:mm:ss.000Z")) 'UTC
 
 
-        jsonReturn = myJson.ToString     ' test용
-        Dim length5 As Integer = 0
+        jsonReturn = myJson.ToString
         ' The length passed with the JSON is its byte count in code page 949, not its character
         ' count. Each Hangul character counts 2 bytes, so the message text makes these differ.
-        length5 = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
+        Dim length As Integer = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
         Dim ustrRequestParam As New StringBuilder(2048)
         ustrRequestParam.Append(jsonReturn)
 
         Try
             Dim ustrResultJson As New StringBuilder(2048)
-            Dim uiResultJsonSize5 As UInt32 = 2048
+            Dim uiResultJsonSize As UInt32 = 2048
             ' The reply in ustrResultJson is not checked. True here means only that the call did
             ' not throw.
-            gdl_sendrequestparam(ustrRequestParam, length5, ustrResultJson, uiResultJsonSize5)
-            Dim ss As String = ustrResultJson.ToString()
+            gdl_sendrequestparam(ustrRequestParam, length, ustrResultJson, uiResultJsonSize)
 
         Catch ex As Exception
             Return False
@@ -118,19 +113,17 @@ Partial Public Class clsGDbroker
         If yeyakTable.Rows.Count = 0 Then
             Dim jsonReturn As String
             Dim myJson As Newtonsoft.Json.Linq.JObject = New Newtonsoft.Json.Linq.JObject()
-            jsonReturn = myJson.ToString     ' test용
             myJson.Add("eventId", 203)
             myJson.Add("jobId", _yeyakCancel.JobId)
             myJson.Add("code", 6)
             myJson.Add("message", "알 수 없는 예외가 발생했습니다.")
-            jsonReturn = myJson.ToString     ' test용
+            jsonReturn = myJson.ToString
 
-            Dim length5 As Integer = 0
-            length5 = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
+            Dim length As Integer = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
             Dim ustrRequestParam As New StringBuilder(2048)
             ustrRequestParam.Append(jsonReturn)
 
-            gdl_sendresponse(ustrRequestParam, length5)
+            gdl_sendresponse(ustrRequestParam, length)
             Return False
         Else
             ' The cancel matches on date, chart, 6-digit time and yk_etc9, so only the booking found
@@ -156,16 +149,15 @@ Partial Public Class clsGDbroker
                 myJson.Add("message", _yeyakCancel.message)
 
                 Dim jsonReturn As String
-                jsonReturn = myJson.ToString     ' test용
+                jsonReturn = myJson.ToString
 
-                Dim length5 As Integer = 0
-                length5 = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
-                Dim ustrRequestParam5 As New StringBuilder(1024)
-                ustrRequestParam5.Append(jsonReturn)
+                Dim length As Integer = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
+                Dim ustrRequestParam As New StringBuilder(1024)
+                ustrRequestParam.Append(jsonReturn)
 
                 ' True only when the response call returns 200; the row is already cancelled
                 ' either way.
-                If gdl_sendresponse(ustrRequestParam5, length5) = 200 Then
+                If gdl_sendresponse(ustrRequestParam, length) = 200 Then
                     Return True
                 Else
                     Return False
@@ -180,20 +172,19 @@ Partial Public Class clsGDbroker
                 _yeyakCancel.roomNm = jinchalMyungSeek2(ykJinchal, Date.Now.ToString("yyyyMMdd"), _yeyakCancel.doctrNm, "", _yeyakCancel.doctrCode, "")
                 _yeyakCancel.deptNm = KwamokNameSeek(myCon, kwamokSeek(ykJinchal))
 
-                Dim requests1 As Int32
+                Dim jobIdLength As Int32
 
-                Dim JobId1 As New StringBuilder(2048)
-                requests1 = 50
-                gdl_getjobid(JobId1, requests1)
+                Dim jobIdBuffer As New StringBuilder(2048)
+                jobIdLength = 50
+                gdl_getjobid(jobIdBuffer, jobIdLength)
                 Dim JobId As String
-                JobId = JobId1.ToString
+                JobId = jobIdBuffer.ToString
 
-                Dim hospitalId As String = WSREC.ARSaup
-                Dim jsonEJV1 As New JObject()
-                With jsonEJV1
+                Dim myJson As New JObject()
+                With myJson
                     .Add("eventId", 202)
                     .Add("jobId", JobId)
-                    .Add("hospitalNo", WKSREC(hospitalId).Yoyangno)
+                    .Add("hospitalNo", WKSREC(WSREC.ARSaup).Yoyangno)
                     If Not CancelSayu = "" Then
                         .Add("message", CancelSayu)
                     Else
@@ -216,17 +207,15 @@ Partial Public Class clsGDbroker
                 End With
 
                 Dim jsonReturn As String
-                jsonReturn = jsonEJV1.ToString     ' test용
-                Dim length5 As Integer = 0
-                length5 = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
-                Dim ustrRequestParam5 As New StringBuilder(2048)
-                ustrRequestParam5.Append(jsonReturn)
+                jsonReturn = myJson.ToString
+                Dim length As Integer = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
+                Dim ustrRequestParam As New StringBuilder(2048)
+                ustrRequestParam.Append(jsonReturn)
 
                 Try
-                    Dim ustrResultJson5 As New StringBuilder(2048)
-                    Dim uiResultJsonSize5 As UInt32 = 2048
-                    gdl_sendrequestparam(ustrRequestParam5, length5, ustrResultJson5, uiResultJsonSize5)
-                    Dim ss As String = ustrResultJson5.ToString()
+                    Dim ustrResultJson As New StringBuilder(2048)
+                    Dim uiResultJsonSize As UInt32 = 2048
+                    gdl_sendrequestparam(ustrRequestParam, length, ustrResultJson, uiResultJsonSize)
 
                 Catch ex As Exception
                     Return False
@@ -276,10 +265,10 @@ Partial Public Class clsGDbroker
 
         With _yeyakRequest
 
-            Dim JobId1 As New StringBuilder(1024)
-            Dim uiAuthKeySize As UInt32 = 200
-            gdl_getjobid(JobId1, uiAuthKeySize)
-            .JobId = JobId1.ToString()
+            Dim jobIdBuffer As New StringBuilder(1024)
+            Dim jobIdLength As UInt32 = 200
+            gdl_getjobid(jobIdBuffer, jobIdLength)
+            .JobId = jobIdBuffer.ToString()
 
             .hospitalNo = WKSREC(ykJinchalSaup).Yoyangno
 
@@ -305,21 +294,21 @@ Partial Public Class clsGDbroker
 
             .roomCode = ykJinchal
 
-            Dim Doctor() As String
+            Dim roomInfo() As String
             ' doctorInfo must yield at least four comma-separated fields, since indexes 1 to 3 are
             ' read.
-            Doctor = Split(doctorInfo(ykJinchal), ",")
+            roomInfo = Split(doctorInfo(ykJinchal), ",")
 
             .roomNm = jinchalMyungSeek2(ykJinchal, Date.Now.ToString("yyyyMMdd"), .doctrNm, "", .doctrCode, "")
 
             .deptCode = deptCodeToGoodoc("16" & kwamokSeek(ykJinchal))
 
-            .deptNm = KwamokNameSeek(myCon, Doctor(3))
+            .deptNm = KwamokNameSeek(myCon, roomInfo(3))
 
             ' Assigned after jinchalMyungSeek2, so the code and name sent are the ones from
             ' doctorInfo.
-            .doctrCode = Doctor(1)
-            .doctrNm = Doctor(2)
+            .doctrCode = roomInfo(1)
+            .doctrNm = roomInfo(2)
 
             .reserveDttm = Left(ykYmd, 4) & "-" & Mid(ykYmd, 5, 2) & "-" & Mid(ykYmd, 7, 2) &
                 " " & Left(ykTime, 2) & ":" & Mid(ykTime, 3, 2)
@@ -333,12 +322,11 @@ Partial Public Class clsGDbroker
                 Return False
             End If
 
-            Dim gmt_time As Date = DateTime.ParseExact(_yeyakRequest.reserveDttm, "yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
+            Dim reserveTime As Date = DateTime.ParseExact(_yeyakRequest.reserveDttm, "yyyy-MM-dd HH:mm", System.Globalization.CultureInfo.InvariantCulture)
 
             Dim jsonReturn As String
             Dim myJson As Newtonsoft.Json.Linq.JObject = New Newtonsoft.Json.Linq.JObject()
 
-            jsonReturn = myJson.ToString     ' test용
             myJson.Add("eventId", 200)
             myJson.Add("jobId", _yeyakRequest.JobId)
             myJson.Add("hospitalNo", _yeyakRequest.hospitalNo)
@@ -360,22 +348,20 @@ Partial Public Class clsGDbroker
             myJson.Add("deptNm", _yeyakRequest.deptNm)
             myJson.Add("doctrCode", _yeyakRequest.doctrCode)
             myJson.Add("doctrNm", _yeyakRequest.doctrNm)
-            myJson.Add("reserveDttm", Format(TimeZoneInfo.ConvertTimeToUtc(gmt_time), "yyyy-MM-ddTHH:mm:ss.000Z")) 'UTC
+            myJson.Add("reserveDttm", Format(TimeZoneInfo.ConvertTimeToUtc(reserveTime), "yyyy-MM-ddTHH:mm:ss.000Z")) 'UTC
             myJson.Add("receptionAccept", _yeyakRequest.receptionAccept)
             myJson.Add("name", _yeyakRequest.name)
             myJson.Add("cellphone", _yeyakRequest.cellphone)
 
-            jsonReturn = myJson.ToString     ' test용
-            Dim length5 As Integer = 0
-            length5 = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
+            jsonReturn = myJson.ToString
+            Dim length As Integer = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
             Dim ustrRequestParam As New StringBuilder(2048)
             ustrRequestParam.Append(jsonReturn)
 
             Try
                 Dim ustrResultJson As New StringBuilder(2048)
-                Dim uiResultJsonSize5 As UInt32 = 2048
-                gdl_sendrequestparam(ustrRequestParam, length5, ustrResultJson, uiResultJsonSize5)
-                Dim ss As String = ustrResultJson.ToString()
+                Dim uiResultJsonSize As UInt32 = 2048
+                gdl_sendrequestparam(ustrRequestParam, length, ustrResultJson, uiResultJsonSize)
 
             Catch ex As Exception
                 Return False
@@ -466,7 +452,6 @@ Partial Public Class clsGDbroker
 
             _yeyakRequest.chartReceptnResultId1 = _yeyakRequest.patntChartId & "a" & ykYmd & "a" & ykTime
 
-            yektime = Date.Now.ToString("yyyyMMdd")
             ' Only the first 6 digits go to yk_yktime. YeyakCancelRequest recovers the same value
             ' with Left(Yekeys(2), 6) and must stay in step with this.
             yektime = Left(ykTime, 6)
@@ -489,16 +474,15 @@ Partial Public Class clsGDbroker
                 myFailJson.Add("code", 201)
                 myFailJson.Add("message", "이미 동일한 진료실에 예약된 환자입니다. 데스크에 문의하세요.")
 
-                failReturn = myFailJson.ToString     ' test용
-                Dim length5 As Integer = 0
-                length5 = Encoding.GetEncoding(949).GetByteCount(failReturn)
+                failReturn = myFailJson.ToString
+                Dim length As Integer = Encoding.GetEncoding(949).GetByteCount(failReturn)
                 Dim ustrRequestParam As New StringBuilder(2048)
                 ustrRequestParam.Append(failReturn)
 
                 Try
                     ' An exception on the failure reply is shown in a message box; the result is
                     ' False either way.
-                    gdl_sendresponse(ustrRequestParam, length5)
+                    gdl_sendresponse(ustrRequestParam, length)
                 Catch ex As Exception
                     Msg(ex.Message, MessageBoxButtons.OK, 1, "")
                     Return False
@@ -555,16 +539,15 @@ Partial Public Class clsGDbroker
 
                 myJson.Add("result", resultJson)
 
-                jsonReturn = myJson.ToString     ' test용
-                Dim length5 As Integer = 0
-                length5 = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
+                jsonReturn = myJson.ToString
+                Dim length As Integer = Encoding.GetEncoding(949).GetByteCount(jsonReturn)
                 Dim ustrRequestParam As New StringBuilder(2048)
                 ustrRequestParam.Append(jsonReturn)
 
                 Try
                     ' True only when the reply returns 200. Any other code falls to Return False
                     ' even though the row has already been written.
-                    If 200 = gdl_sendresponse(ustrRequestParam, length5) Then
+                    If 200 = gdl_sendresponse(ustrRequestParam, length) Then
                         Return True
                     End If
                 Catch ex As Exception

@@ -108,13 +108,10 @@ Partial Public Class clsGDbroker
 
             result = jsonResult.ToString()
 
-            Dim rType As Integer
-
-            rType = 0
-            rType = System.Text.Encoding.GetEncoding(949).GetByteCount(result)
+            Dim byteCnt As Integer = System.Text.Encoding.GetEncoding(949).GetByteCount(result)
             Dim jsonStr As StringBuilder = New StringBuilder(2048)
             jsonStr.Append(result)
-            Dim res As UInteger = gdl_sendresponse(jsonStr, rType)
+            Dim res As UInteger = gdl_sendresponse(jsonStr, byteCnt)
             If res = 200 Then
                 Return True
             Else
@@ -134,13 +131,10 @@ Partial Public Class clsGDbroker
             End With
             result = jsonResult.ToString()
 
-            Dim rType As Integer
-
-            rType = 0
-            rType = System.Text.Encoding.GetEncoding(949).GetByteCount(result)
+            Dim byteCnt As Integer = System.Text.Encoding.GetEncoding(949).GetByteCount(result)
             Dim jsonStr As StringBuilder = New StringBuilder(2048)
             jsonStr.Append(result)
-            Dim res As UInteger = gdl_sendresponse(jsonStr, rType)
+            Dim res As UInteger = gdl_sendresponse(jsonStr, byteCnt)
             If res = 200 Then
                 Return True
             Else
@@ -265,12 +259,10 @@ Partial Public Class clsGDbroker
                     .Add("result", resultJson)
                 End With
                 Dim result As String = jsonResult.ToString()
-                Dim rType As Integer
-                rType = 0
-                rType = System.Text.Encoding.GetEncoding(949).GetByteCount(result)
+                Dim byteCnt As Integer = System.Text.Encoding.GetEncoding(949).GetByteCount(result)
                 Dim jsonStr As StringBuilder = New StringBuilder(2048)
                 jsonStr.Append(result)
-                Dim res As UInteger = gdl_sendresponse(jsonStr, rType)
+                gdl_sendresponse(jsonStr, byteCnt)
                 Return False
 
             Else

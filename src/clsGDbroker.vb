@@ -36,7 +36,7 @@ Partial Public Class clsGDbroker
     ''' native code and held only in a local could be garbage collected while the library still
     ''' calls it.
     ''' </summary>
-    Private _callback As GdlCallback = Function(sjon As IntPtr, nlen As UInteger) gdl_init_CallBack(sjon, nlen)
+    Private _callback As GdlCallback = Function(pjson As IntPtr, nlen As UInteger) gdl_init_CallBack(pjson, nlen)
 
     Private frmGDbroker As frmGDbroker
 
@@ -61,20 +61,20 @@ Partial Public Class clsGDbroker
 
     Public Sub Goodoc_DataInput(ByVal Gubun As Integer, ByVal JupsuId As String, ByVal Chart As String, ByVal Jinchal As String, ByVal status As String, Optional yjgubun As Integer = 0, Optional ByVal SpecificDate As String = "")
         Dim SQL As String
-        Dim GubunId As String = ""
-        Dim ds() As String
-        Dim GubunIdS As String = ""
+        Dim jTime As String = ""
+        Dim idParts() As String
+        Dim yeyakYmd As String = ""
 
         If JupsuId <> "" Then
             ' JupsuId is split on "a" as chart, ymd, time, like the split in GoodocCallBack. It
-            ' needs at least three parts, or ds(2) throws.
-            ds = Split(JupsuId, "a")
-            GubunId = Left(ds(2), 6) '고유번호로 대체
+            ' needs at least three parts, or idParts(2) throws.
+            idParts = Split(JupsuId, "a")
+            jTime = Left(idParts(2), 6)
             ' For reservations, gdsd_ymd takes the second part (the booking's yyyyMMdd) and
             ' gdsd_jtime the first six characters of the third. Other kinds store today's date and
             ' the first six characters of the third part as the time.
             If Gubun = 200 Then
-                GubunIdS = ds(1)
+                yeyakYmd = idParts(1)
             End If
         End If
         ' gdsd_auto is given NULL so the database assigns it. gdsd_sendconfirm starts at '0', and
@@ -88,10 +88,10 @@ Partial Public Class clsGDbroker
 
         If Gubun = 200 Then
             SQL = SQL & String.Format(" '{0}', '{1}',
-                    '{2}', '0', '{3}', '{4}', '', '', '') ", SqlEscape(GubunIdS), SqlEscape(GubunId), SqlEscape(status), yjgubun, SqlEscape(SpecificDate))
+                    '{2}', '0', '{3}', '{4}', '', '', '') ", SqlEscape(yeyakYmd), SqlEscape(jTime), SqlEscape(status), yjgubun, SqlEscape(SpecificDate))
         Else
             SQL = SQL & String.Format(" DATE_FORMAT(Now(),'%Y%m%d'), '{0}',
-                    '{1}', '0', '{2}', '{3}', '', '', '') ", SqlEscape(GubunId), SqlEscape(status), yjgubun, SqlEscape(SpecificDate))
+                    '{1}', '0', '{2}', '{3}', '', '', '') ", SqlEscape(jTime), SqlEscape(status), yjgubun, SqlEscape(SpecificDate))
         End If
         My_EXECUTE(myCon, SQL, WSREC.DBDir)
 
@@ -198,21 +198,19 @@ Partial Public Class clsGDbroker
         ChartSetting()
         Dim nRet As Integer = 0
 
-        Dim sbTest As New Text.StringBuilder(1024)
-        sbTest.Append(_chartRecord.HospitalID)
+        Dim hospitalCode As New Text.StringBuilder(1024)
+        hospitalCode.Append(_chartRecord.HospitalID)
 
-        nRet = gdl_init(_chartRecord.ChartCode, sbTest, 0, _callback)
+        nRet = gdl_init(_chartRecord.ChartCode, hospitalCode, 0, _callback)
         ' Only 200 counts as connected. The job id fetched after that is sent with the room list.
         If nRet = 200 Then
             frmGDbroker.pb_con.Image = My.Resources.con_o
 
-            Dim sjid As New Text.StringBuilder(1024)
-            Dim sjid2 As String
+            Dim jobId As New Text.StringBuilder(1024)
 
-            gdl_getjobid(sjid, nRet)
+            gdl_getjobid(jobId, nRet)
 
-            sjid2 = sjid.ToString
-            Jinryosilinfo(sjid2)
+            Jinryosilinfo(jobId.ToString)
 
         Else
             ' On failure the form is made visible and kept on top, so the disconnected state is
@@ -229,19 +227,16 @@ Partial Public Class clsGDbroker
 
     '초기화할때 고도통신 차트번호 , 병원아이디 설정
     Public Function ChartSetting() As Boolean
-        Dim SQL As String
         _chartRecord.ChartCode = 3280
 
-        Dim sYoyangno As String = WSREC.ARSaup
-        SQL = WKSREC(sYoyangno).Yoyangno
-        _chartRecord.HospitalID = SQL
+        _chartRecord.HospitalID = WKSREC(WSREC.ARSaup).Yoyangno
         _userRecord.hospitalNo = _chartRecord.HospitalID
         Return True
     End Function
 
     Public Function IsValidJson(ByVal jsonStr As String) As Boolean
         Try
-            Dim jr = JToken.Parse(jsonStr)  ' JToken.Parse로 유효성 체크
+            JToken.Parse(jsonStr)  ' JToken.Parse로 유효성 체크
             Return True
         Catch ex As Exception
             Return False
@@ -249,12 +244,12 @@ Partial Public Class clsGDbroker
     End Function
 
     Public Sub GoodocCallBack(ByVal sconvert As String)
-        Dim jReadGD As Integer
-        Dim ssGubun As String = ""
+        Dim eventId As Integer
+        Dim jobId As String = ""
         Dim jsonObj As JObject
         Dim pNC As String = ""
 
-        ' The gdErrLog folder is not created here, and StreamWriter needs it to exist. ssGubun is
+        ' The gdErrLog folder is not created here, and StreamWriter needs it to exist. jobId is
         ' still empty at this point, so the log line shows a blank Gubun.
         If Not IsValidJson(sconvert) Then
             Dim basepath As String = pelnodexModCommon.modCommon.BasePath
@@ -264,13 +259,13 @@ Partial Public Class clsGDbroker
 
             ' 파일 append 모드로 열기
             Using sw As StreamWriter = New StreamWriter(errFile, True)
-                sw.WriteLine(String.Format("[{0}] - Gubun : {1}", DateTime.Now, ssGubun) + vbCrLf +
+                sw.WriteLine(String.Format("[{0}] - Gubun : {1}", DateTime.Now, jobId) + vbCrLf +
                          String.Format("Request : {0}", sconvert))
             End Using
 
         Else
             Try
-                jReadGD = JsonLineReadAll(sconvert, ssGubun)
+                eventId = ReadEventId(sconvert, jobId)
                 jsonObj = JObject.Parse(sconvert)
             Catch ex As Exception
                 Dim basepath As String = pelnodexModCommon.modCommon.BasePath
@@ -280,14 +275,14 @@ Partial Public Class clsGDbroker
 
                 ' 파일 append 모드로 열기
                 Using sw As StreamWriter = New StreamWriter(errFile, True)
-                    sw.WriteLine(String.Format("[{0}] - Gubun : {1}", DateTime.Now, ssGubun) + vbCrLf +
+                    sw.WriteLine(String.Format("[{0}] - Gubun : {1}", DateTime.Now, jobId) + vbCrLf +
                              String.Format("Request : {0}", sconvert))
                 End Using
                 ' A request that can't be read is only logged.
                 Exit Sub
             End Try
 
-            Select Case jReadGD
+            Select Case eventId
                 Case 2      'gdRCVtest: receiveEchoTest
 
                 Case 0      'NP : addNewPtntChartId 환자등록
@@ -301,7 +296,7 @@ Partial Public Class clsGDbroker
                     Else
                         patnCellPhone = jsonObj.SelectToken("cellphone")
                     End If
-                    patnInfoSearch(patnCellPhone, ssGubun)
+                    patnInfoSearch(patnCellPhone, jobId)
 
                 Case 100    'NJ-> addNewJupsuId
                     If jrSetting(sconvert) Then
@@ -350,20 +345,20 @@ Partial Public Class clsGDbroker
                             ElseIf _newonConfirm.type(i) = "1" Then
                                 GDsangtaeChg("C06", _newonConfirm.chartReceptnResultId1(i), 110, 1, "") '예약 정보 변경
                                 '예약확인이면 진료변경패킷 보내어 응대여부 체크
-                                Dim kdResult As String
+                                Dim sql As String
                                 Dim kd As DataTable
-                                Dim ks() As String
+                                Dim idParts() As String
 
                                 ' The id splits into chart, ymd and time, and the first six
                                 ' characters of the time match jd_time. Only the first open jd row
                                 ' (jd_check = '0') has its sequence resent.
-                                ks = Split(_newonConfirm.chartReceptnResultId1(i), "a")
-                                kdResult = String.Format(" SELECT jd_jinchal FROM jd 
+                                idParts = Split(_newonConfirm.chartReceptnResultId1(i), "a")
+                                sql = String.Format(" SELECT jd_jinchal FROM jd 
                                  WHERE jd_chart = '{0}' 
                                  AND jd_ymd = '{1}'
                                  AND jd_time = '{2}'
-                                 AND jd_check = '0' ", SqlEscape(ks(0)), SqlEscape(ks(1)), SqlEscape(Left(ks(2), 6)))
-                                kd = My_SELECT(myCon, kdResult, WSREC.DBDir)
+                                 AND jd_check = '0' ", SqlEscape(idParts(0)), SqlEscape(idParts(1)), SqlEscape(Left(idParts(2), 6)))
+                                kd = My_SELECT(myCon, sql, WSREC.DBDir)
                                 If kd.Rows.Count <> 0 Then
                                     Dim jinchal As String = kd.Rows(0).Item("jd_jinchal")
                                     GDSequenceChg(jinchal)
@@ -380,8 +375,8 @@ Partial Public Class clsGDbroker
 
     End Sub
 
-    Public Function gdl_init_CallBack(ByVal sjon As IntPtr, nlen As Integer) As Integer
-        Dim sconvert As String = ConvertPtrToString(sjon)
+    Public Function gdl_init_CallBack(ByVal pjson As IntPtr, nlen As Integer) As Integer
+        Dim sconvert As String = ConvertPtrToString(pjson)
         ' This runs on the library's thread. The string is built here, so the posted handler never
         ' touches the pointer. Post only queues the work on the captured context, so 0 is returned
         ' before GoodocCallBack has run.
@@ -393,7 +388,7 @@ Partial Public Class clsGDbroker
 
     End Function
 
-    Public Sub Jinryosilinfo(ByVal pids As String)
+    Public Sub Jinryosilinfo(ByVal jobId As String)
         Dim sql As String
         Dim dt As DataTable
         Dim sRESULT As String = ""
@@ -414,18 +409,14 @@ Partial Public Class clsGDbroker
 
             Dim jobject As New JObject()
             Dim jop As New JArray()
-            Dim sHospitalId As String
-            '1. data set 생성
             'json 객체에 받아 온 데이터 삽입
-
-            sHospitalId = WSREC.ARSaup
 
             With jobject
                 .Add("eventId", 300)
-                .Add("jobId", pids)
+                .Add("jobId", jobId)
                 ' This uses the same WKSREC lookup as ChartSetting, so the hospitalNo sent here
                 ' matches the one given to gdl_init.
-                .Add("hospitalNo", WKSREC(sHospitalId).Yoyangno)
+                .Add("hospitalNo", WKSREC(WSREC.ARSaup).Yoyangno)
                 For Each dr As DataRow In dt.Rows
                     Dim jarry As New JObject()
                     _jiryoInfo.deptCode = deptCodeToGoodoc(dr("kt_code"))
@@ -451,25 +442,18 @@ Partial Public Class clsGDbroker
             End With
             sRESULT = jobject.ToString
 
-            '2. Byte로 변환, 다국어 변환을 위해서
-            Dim strlen As Integer = 0
-
             ' The library receives a byte count in code page 949, not the character count. Korean
             ' syllables take two bytes each, so "ab" followed by two syllables is 6 bytes, not 4.
-            strlen = Text.Encoding.GetEncoding(949).GetByteCount(sRESULT)
+            Dim strlen As Integer = Text.Encoding.GetEncoding(949).GetByteCount(sRESULT)
             Dim sv As New System.Text.StringBuilder(2048)
-            '3. step-1
             sv.Append(sRESULT)
-            '4. step-2
             Dim sv2 As New System.Text.StringBuilder(2048)
             ' pslen gives the response buffer's capacity and matches sv2's 2048.
             Dim pslen As UInt32 = 2048
-            '5. step-3
             Try
 
                 ' A failure is only shown in a message box. The room list is not sent again here.
                 gdl_sendrequestparam(sv, strlen, sv2, pslen)
-                Dim jResultGD As String = sv2.ToString
             Catch ex As Exception
                 Msg(ex.Message, MessageBoxButtons.OK, 1, "")
             End Try

@@ -81,7 +81,7 @@ Module modGDApi
     ''' InvalidCastException. Example: {"eventId":"3","jobId":"a1"} returns 3 and sets jobid to
     ''' "a1".
     ''' </summary>
-    Friend Function JsonLineReadAll(ByVal json As String, ByRef jobid As String) As Integer
+    Friend Function ReadEventId(ByVal json As String, ByRef jobid As String) As Integer
         Dim m_Json As JObject = JObject.Parse(json)
 
         Dim eventId As String = m_Json.SelectToken("eventId")
