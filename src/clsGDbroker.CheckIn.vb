@@ -48,26 +48,25 @@ Partial Public Class clsGDbroker
         Dim rtn As Boolean
         Dim Sql As String
         Dim dt As DataTable
-        Dim yyyy_md As String
+        Dim ykYmd As String
         Dim ykTime As String
-        Dim mdymd As String = Date.Now.ToString("yyyyMMdd")
 
         Select Case GDjupsu
             Case True
                 ' The receipt id holds chart, date and time joined by "a". With fewer than three
-                ' parts, aj(1) or aj(2) throws. Only the first six characters of the third part
+                ' parts, idParts(1) or idParts(2) throws. Only the first six characters of the third part
                 ' are used, so "0930001" gives "093000".
-                Dim aj = Split(_jupsuCancelRequest.chartReceptnResultId1, "a")
-                If Trim(chart) = "" Then chart = aj(0)
-                yyyy_md = aj(1)
-                ykTime = Left(aj(2), 6)
+                Dim idParts = Split(_jupsuCancelRequest.chartReceptnResultId1, "a")
+                If Trim(chart) = "" Then chart = idParts(0)
+                ykYmd = idParts(1)
+                ykTime = Left(idParts(2), 6)
                 GDJupsuId = _jupsuCancelRequest.chartReceptnResultId1
             Case Else
                 ' Here the chart comes from the argument, and the id must still split into at
                 ' least three parts.
-                Dim aj = Split(GDJupsuId, "a")
-                yyyy_md = aj(1)
-                ykTime = Left(aj(2), 6)
+                Dim idParts = Split(GDJupsuId, "a")
+                ykYmd = idParts(1)
+                ykTime = Left(idParts(2), 6)
         End Select
 
         Sql = String.Format(" SELECT * FROM jd 
@@ -115,7 +114,7 @@ Partial Public Class clsGDbroker
                  yk_cancelcert = ''
                  WHERE yk_ykymd = '{0}' 
                  AND yk_chart = '{1}'
-                 AND yk_yktime = '{2}' ", SqlEscape(yyyy_md), SqlEscape(chart), SqlEscape(ykTime))
+                 AND yk_yktime = '{2}' ", SqlEscape(ykYmd), SqlEscape(chart), SqlEscape(ykTime))
             My_EXECUTE(myCon, Sql, WSREC.DBDir)
 
             ' GDjupsu True means the app asked for the cancel and expects an event 103 reply.
@@ -144,25 +143,24 @@ Partial Public Class clsGDbroker
                     rtn = False
                 End If
             Else
-                Dim DeptCd As String = dt.Rows(0).Item("jd_jinchal")
+                Dim jinchal As String = dt.Rows(0).Item("jd_jinchal")
                 ' The "16" prefix is joined to the subject code before it is mapped.
-                _jupsuCancelRequest.deptCode = deptCodeToGoodoc("16" & kwamokSeek(DeptCd))
-                _jupsuCancelRequest.roomCode = DeptCd
-                _jupsuCancelRequest.roomNm = pelnodexModCommon.modCommon.jinchalMyungSeek2(DeptCd, Date.Now.ToString("yyyyMMdd"), _jupsuCancelRequest.doctrNm, "", _jupsuCancelRequest.doctrCode, "")
+                _jupsuCancelRequest.deptCode = deptCodeToGoodoc("16" & kwamokSeek(jinchal))
+                _jupsuCancelRequest.roomCode = jinchal
+                _jupsuCancelRequest.roomNm = pelnodexModCommon.modCommon.jinchalMyungSeek2(jinchal, Date.Now.ToString("yyyyMMdd"), _jupsuCancelRequest.doctrNm, "", _jupsuCancelRequest.doctrCode, "")
 
-                _jupsuCancelRequest.deptNm = KwamokNameSeek(myCon, kwamokSeek(DeptCd))
+                _jupsuCancelRequest.deptNm = KwamokNameSeek(myCon, kwamokSeek(jinchal))
 
                 Dim GDJobLen As Integer = 50
                 Dim GDJobId = New StringBuilder(2048)
                 gdl_getjobid(GDJobId, GDJobLen)
                 Dim JobId As String = GDJobId.ToString()
 
-                Dim WKCP As String = WSREC.ARSaup
                 Dim json As JObject = New JObject()
 
                 json.Add("eventId", 102)
                 json.Add("jobId", JobId)
-                json.Add("hospitalNo", WKSREC(WKCP).Yoyangno)
+                json.Add("hospitalNo", WKSREC(WSREC.ARSaup).Yoyangno)
                 json.Add("patntChartId", chart)
                 If Trim(CancelSayu) <> "" Then
                     json.Add("message", CancelSayu)
@@ -195,8 +193,7 @@ Partial Public Class clsGDbroker
                     ' Passed as the capacity of ResponseValue and must match its 2048 size.
                     Dim value2 As UInt32 = 2048
                     gdl_sendrequestparam(ResponseData, resultlen, ResponseValue, value2)
-                    Dim response_msg As String = ResponseValue.ToString()
-                    ' rtn shows only that the call did not throw. response_msg is not examined.
+                    ' rtn shows only that the call did not throw. The reply is not examined.
                     rtn = True
                 Catch ex As Exception
                     rtn = False

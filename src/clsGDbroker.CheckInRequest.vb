@@ -237,7 +237,6 @@ Partial Public Class clsGDbroker
             strPatntList.Add("patntList", patntArray)
             jsonobj.Add("result", strPatntList)
             jsonbody = jsonobj.ToString
-            byteCnt = 0
             ' Byte count is taken in code page 949, not in characters, because the Korean message
             ' text takes more than one byte per character; the count is passed with the buffer to
             ' gdl_sendresponse.
@@ -252,9 +251,6 @@ Partial Public Class clsGDbroker
     End Function
 
 
-#End Region
-
-#Region " Function MODULE "
 #End Region
 
 

@@ -137,8 +137,6 @@ Partial Public Class clsGDbroker
         Dim endpoint As String = ""
         Dim chymd As String = ""
 
-        Dim jupsuDT As String = Format(Date.Now, "HHmmss")
-        Dim currDate As String = Format(Date.Now, "yyyyMMdd")
 
         ' An admitted patient gets the code 107 reply, and no reception entry is made.
         If ibwonIngSeek(Chart, Ymd, Yuhyung) = True Then
@@ -236,15 +234,11 @@ Partial Public Class clsGDbroker
             ' Assumes ykTime starts with HHmm. Example: "0930" shows as "09:30". When no purpose
             ' text was built, endpoint stays "" and gets no prefix.
             If ykTime <> "" Then
-                If endpoint = "" Then
-                    endpoint = ""
-                Else
+                If endpoint <> "" Then
                     endpoint = _jupsuRequest.endpoint + " / 예약시간 : " + Left(ykTime, 2) + ":" + Mid(ykTime, 3, 2) + " / " + endpoint
                 End If
             Else
-                If endpoint = "" Then
-                    endpoint = ""
-                Else
+                If endpoint <> "" Then
                     endpoint = _jupsuRequest.endpoint + " / " + endpoint
 
                 End If
