@@ -8,7 +8,6 @@ Imports System.Runtime.InteropServices
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 Imports pelnodexModCommon
-Imports System.Runtime.CompilerServices.RuntimeHelpers
 
 
 Partial Public Class clsGDbroker
@@ -16,7 +15,6 @@ Partial Public Class clsGDbroker
     Sub GDSequenceChg(Ejinchal As String)
 
 
-        Dim currentDate As String = Format(DateTime.Now, "yyyyMMdd")  ' 오늘 날짜를 "yyyyMMdd" 형식으로 
 
         Dim query As String
         Dim dtjd1 As DataTable
@@ -33,13 +31,11 @@ Partial Public Class clsGDbroker
 
         _sequenceChange.JobId = JobIdSB.ToString
 
-        Dim hosJson As String
         Dim dataSize As Integer
 
-        hosJson = modCommon.WSREC.ARSaup
-        ' CInt throws if ARSaup is not numeric; in the branch with patients, this happens outside
-        ' any Try.
-        _sequenceChange.hospitalNo = modCommon.WKSREC(CInt(hosJson)).Yoyangno
+        ' The index throws if ARSaup is not numeric; in the branch with patients, this happens
+        ' outside any Try.
+        _sequenceChange.hospitalNo = modCommon.WKSREC(modCommon.WSREC.ARSaup).Yoyangno
 
 
         ' Only today's unchecked receptions for this room are sent, and the list keeps the jd_ymd,
@@ -114,7 +110,6 @@ Partial Public Class clsGDbroker
 
             SendData1 = JSONtoSND.ToString
 
-            dataSize = 0
             ' The native call takes the length in code page 949 bytes, not characters, because a
             ' Hangul character counts as two bytes. The StringBuilder capacity is only a starting
             ' size and grows on Append.
@@ -131,10 +126,6 @@ Partial Public Class clsGDbroker
 
                 ' If the send throws, the message is shown to the user and the method stops.
                 modGDApi.gdl_sendrequestparam(SendData, dataSize, RspnData, DataSize1)
-
-                Dim RspnStr As String
-
-                RspnStr = RspnData.ToString
 
             Catch ex As Exception
                 modCommon.Msg(ex.Message, MessageBoxButtons.OK, 1, "")
@@ -185,7 +176,6 @@ Partial Public Class clsGDbroker
 
                 SendData1 = JSONtoSND.ToString
 
-                dataSize = 0
                 dataSize = Encoding.GetEncoding(949).GetByteCount(SendData1)
                 Dim SendData As New StringBuilder(2048)
                 SendData.Append(SendData1)
@@ -196,10 +186,6 @@ Partial Public Class clsGDbroker
                 Try
 
                     modGDApi.gdl_sendrequestparam(SendData, dataSize, RspnData, DataSize1)
-
-                    Dim RspnStr As String
-
-                    RspnStr = RspnData.ToString
 
                 Catch ex As Exception
                     modCommon.Msg(ex.Message, MessageBoxButtons.OK, 1, "")
@@ -220,7 +206,6 @@ Partial Public Class clsGDbroker
     ''' <param name="priceAmt"></param>
     ''' <returns></returns>
     Function AutoPayHospital(ByRef priceAmt As Integer) As Boolean
-        Dim yoyangKi As String = modCommon.WSREC.ARSaup
         Dim dataSize As Integer = 50
         Dim dataSB As New StringBuilder(2048)
         Dim JobId As String
@@ -235,10 +220,9 @@ Partial Public Class clsGDbroker
         Dim SendData1 As String = New JObject From {
                 {"eventId", 310},
                 {"jobId", JobId},
-                {"hospitalNo", modCommon.WKSREC(CInt(yoyangKi)).Yoyangno}
+                {"hospitalNo", modCommon.WKSREC(modCommon.WSREC.ARSaup).Yoyangno}
                 }.ToString()
 
-        dataSize = 0
         dataSize = Encoding.GetEncoding(949).GetByteCount(SendData1)
 
 

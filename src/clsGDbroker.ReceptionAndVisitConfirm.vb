@@ -16,17 +16,16 @@ Partial Public Class clsGDbroker
         Dim dJd As DataTable
         Dim dYk As DataTable
         Dim Jinchal_HIS As String = ""
-        Dim Jinchal_temp As String
         Dim Kwamok_Code, jinchal_Code, Kwamok2 As String
         Dim ykchange As Integer
         Dim ykymd, yktime16, yksaup, yktime14 As String
-        Dim parem_etc3 As String
-        Dim parem_supple As String
+        Dim age As String
+        Dim sex As String
 
         Dim postdata As String
 
-        parem_etc3 = ""
-        parem_supple = ""
+        age = ""
+        sex = ""
 
         Kwamok2 = Mid(Kwamok, 3, 2)
 
@@ -99,8 +98,7 @@ Partial Public Class clsGDbroker
                         Jinchal_HIS = dYk.Rows(0)("yk_jinchal")
                     End If
                 Next i
-                Jinchal_temp = Jinchal_HIS
-                Kwamok_Code = kwamokSeek(Jinchal_temp)
+                Kwamok_Code = kwamokSeek(Jinchal_HIS)
                 jinchal_Code = kwamokSeek(jinchal)
 
                 If Jinchal_HIS = jinchal And jinchal_Code = Kwamok_Code Then
@@ -156,7 +154,7 @@ Partial Public Class clsGDbroker
                 End If
             End If
 
-            parem_etc3 = Replace(NaiGaesan2(Format(Date.Now, "yyyyMMdd"), Jumin, parem_supple), " ", "")
+            age = Replace(NaiGaesan2(Format(Date.Now, "yyyyMMdd"), Jumin, sex), " ", "")
             ' The values are bound at the end: @p0 to @p13 here, @p14 to @p17 below.
             sql = " REPLACE INTO jd
                          (jd_ymd, jd_time, jd_chart, jd_jinchal, jd_saup, jd_check, jd_suname, 
@@ -191,7 +189,7 @@ Partial Public Class clsGDbroker
             Else   '--일반 GD접
                 sql = sql & " '1') "
             End If
-            ChartQuery(sql, yktime14, Chart, jinchal, yksaup, Suname, parem_supple, parem_etc3, Yuhyung, Chymd, Sayu, ErChk, Chojae, Gongsang, Yewe,
+            ChartQuery(sql, yktime14, Chart, jinchal, yksaup, Suname, sex, age, Yuhyung, Chymd, Sayu, ErChk, Chojae, Gongsang, Yewe,
                        Kwamok2, examIndex, _jupsuRequest.chartReceptnResultId1, _jupsuRequest.endpoint)
 
             If ykDirect = True Then
@@ -232,10 +230,9 @@ Partial Public Class clsGDbroker
 
                     .Add("result", result)
                 End With
-                postdata = (CType(resData, JToken)).ToString
+                postdata = resData.ToString
                 Dim jsonLen As Integer = 0
                 jsonLen = System.Text.Encoding.GetEncoding(949).GetByteCount(postdata)
-                '3. callback 함수 호출
                 Dim data1 As StringBuilder = New StringBuilder(1024 * 2)
                 data1.Append(postdata)
 
@@ -246,10 +243,9 @@ Partial Public Class clsGDbroker
                 End If
             End If
         Else
-            postdata = (CType(New JObject(New JProperty("eventId", 101), New JProperty("jobId", _jupsuRequest.JobId), New JProperty("code", 101), New JProperty("message", "이미 동일한 진료실에 접수된 환자입니다. 병원에 문의하세요.")), JToken)).ToString
+            postdata = New JObject(New JProperty("eventId", 101), New JProperty("jobId", _jupsuRequest.JobId), New JProperty("code", 101), New JProperty("message", "이미 동일한 진료실에 접수된 환자입니다. 병원에 문의하세요.")).ToString
             Dim jsonLen As Integer = 0
             jsonLen = System.Text.Encoding.GetEncoding(949).GetByteCount(postdata)
-            '3. callback 함수 호출
             Dim data1 As StringBuilder = New StringBuilder(1024 * 2)
             data1.Append(postdata)
             gdl_sendresponse(data1, jsonLen)
@@ -281,19 +277,19 @@ Partial Public Class clsGDbroker
             ymd2 = ymd1 & "T" & time1 & ".000Z"
 
 
-            Dim cInfo() As String
-            cInfo = Split(doctorInfo(jinchal), ",")
+            Dim roomInfo() As String
+            roomInfo = Split(doctorInfo(jinchal), ",")
 
             _jupsuRequest = New modGDStructure.GDJupsuRequest
             With _jupsuRequest
-                .deptCode = deptCodeToGoodoc("16" & cInfo(3))
-                .deptNm = KwamokNameSeek(myCon, cInfo(3))
+                .deptCode = deptCodeToGoodoc("16" & roomInfo(3))
+                .deptNm = KwamokNameSeek(myCon, roomInfo(3))
 
-                .doctrCode = cInfo(1)
-                .doctrNm = cInfo(2)
+                .doctrCode = roomInfo(1)
+                .doctrNm = roomInfo(2)
                 .patntChartId = chart
                 .roomCode = jd.Rows(0)("jd_jinchal") 'receptnRoomCode
-                .roomNm = cInfo(0)
+                .roomNm = roomInfo(0)
                 .hospitalNo = WKSREC(WSREC.ARSaup).Yoyangno
             End With
 
@@ -334,17 +330,15 @@ Partial Public Class clsGDbroker
                 .Add("zip", "")
 
             End With
-            postdata = (CType(resData, JToken)).ToString
+            postdata = resData.ToString
             Dim jsonLen As Integer = 0
             jsonLen = System.Text.Encoding.GetEncoding(949).GetByteCount(postdata)
-            '3. callback 함수 호출
             Dim data1 As StringBuilder = New StringBuilder(1024 * 2)
             data1.Append(postdata)
             Dim response As New StringBuilder(1024 * 2)
             Dim repLen As UInteger = 1024 * 2
             Try
                 gdl_sendrequestparam(data1, jsonLen, response, repLen)
-                Dim newdata As String = response.ToString
 
             Catch ex As Exception
                 Msg(ex.Message)
@@ -378,7 +372,6 @@ Partial Public Class clsGDbroker
 
     End Sub
     Public Function GDnewonConfirm(JupsuID() As String) As Boolean
-        '1. jasonObject
         Dim json As String
 
         Dim jObj As JObject
@@ -416,11 +409,9 @@ Partial Public Class clsGDbroker
 
         End With
 
-        '2. to postdata
-        json = (CType(jObj, JToken)).ToString
+        json = jObj.ToString
         Dim jsonLen As Integer = 0
         jsonLen = System.Text.Encoding.GetEncoding(949).GetByteCount(json)
-        '3. callback 함수 호출
         Dim data1 As StringBuilder = New StringBuilder(1024 * 2)
         data1.Append(json)
 

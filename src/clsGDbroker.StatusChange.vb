@@ -9,7 +9,6 @@ Partial Public Class clsGDbroker
 
     Public Sub SendRoomChange(status As String, chart As String)
 
-        Dim yyyymmdd As String = DateTime.Now.ToString("yyyyMMdd")
         Dim sql As String
         Dim jdDt As DataTable
         Dim kt_dt As DataTable
@@ -19,8 +18,7 @@ Partial Public Class clsGDbroker
         gdl_getjobid(jobId, 200)
         RoomChangeState.JobId = jobId.ToString
 
-        Dim i = WSREC.ARSaup
-        RoomChangeState.hospitalNo = WKSREC(i).Yoyangno
+        RoomChangeState.hospitalNo = WKSREC(WSREC.ARSaup).Yoyangno
 
         '금일 동일차트로 예약이 있는지를 point로 체크 
         sql = " SELECT a.*, b.doctor_code, b.doctor_myung, b.doctor_meonheo, b.doctor_name FROM jd a, doctor b 
@@ -118,7 +116,6 @@ Partial Public Class clsGDbroker
             Dim pnRecv As UInt32 = 2048
             Try
                 gdl_sendrequestparam(psSend, ByteSizeJson, psRecv, pnRecv)
-                psRecv.ToString()
             Catch ex As Exception
                 ' Failures are only shown in a message box, and SendRoomChange returns normally
                 ' either way.
@@ -139,7 +136,6 @@ Partial Public Class clsGDbroker
         Dim sql As String
         Dim dt As DataTable
 
-        Dim yyyymmdd As String = DateTime.Now.ToString("yyyyMMdd")
         Dim retJson As String
 
         Dim jobId As Text.StringBuilder = New Text.StringBuilder(1024)
@@ -176,17 +172,17 @@ Partial Public Class clsGDbroker
                         If dt.Rows.Count <> 0 Then
                             ' The doctorInfo list is read as room name, doctor code, doctor name,
                             ' then department code.
-                            Dim JP = Split(doctorInfo(dt.Rows(0).Item("yk_jinchal")), ",")
+                            Dim roomInfo = Split(doctorInfo(dt.Rows(0).Item("yk_jinchal")), ",")
 
-                            StatusState.deptCode = deptCodeToGoodoc("16" & JP(3))
-                            StatusState.deptNm = KwamokNameSeek(myCon, JP(3))  '문서에 부서명존재함
-                            StatusState.doctrCode = JP(1)  '문서에 의사선생님 코드 존재함
-                            StatusState.doctrNm = JP(2)   '문서에 의사선생님 이름 존재함
+                            StatusState.deptCode = deptCodeToGoodoc("16" & roomInfo(3))
+                            StatusState.deptNm = KwamokNameSeek(myCon, roomInfo(3))  '문서에 부서명존재함
+                            StatusState.doctrCode = roomInfo(1)  '문서에 의사선생님 코드 존재함
+                            StatusState.doctrNm = roomInfo(2)   '문서에 의사선생님 이름 존재함
                             ' patntChartId is the first eight characters of JupsuId, not a column
                             ' from the row.
                             StatusState.patntChartId = Left(JupsuId, 8)
                             StatusState.roomCode = dt.Rows(0).Item("yk_jinchal")  '문서에 방 코드 존재함
-                            StatusState.roomNm = JP(0)   '문서에 방 명 존재함
+                            StatusState.roomNm = roomInfo(0)   '문서에 방 명 존재함
 
                             ' The flag is written before the event is sent, so it stays set even
                             ' if the send below fails. It covers every yk row with this yk_etc9.
@@ -204,14 +200,14 @@ Partial Public Class clsGDbroker
 
                         dt = My_SELECT(myCon, sql, WSREC.DBDir)
                         If dt.Rows.Count <> 0 Then
-                            Dim JP = Split(doctorInfo(dt.Rows(0).Item("jd_jinchal")), ",")
+                            Dim roomInfo = Split(doctorInfo(dt.Rows(0).Item("jd_jinchal")), ",")
                             StatusState.deptCode = deptCodeToGoodoc("16" & dt.Rows(0).Item("jd_etc1"))
                             StatusState.deptNm = KwamokNameSeek(myCon, dt.Rows(0).Item("jd_etc1"))  '문서에 부서명존재함
-                            StatusState.doctrCode = JP(1)  '문서에 의사선생님 코드 존재함
-                            StatusState.doctrNm = JP(2)   '문서에 의사선생님 이름 존재함
+                            StatusState.doctrCode = roomInfo(1)  '문서에 의사선생님 코드 존재함
+                            StatusState.doctrNm = roomInfo(2)   '문서에 의사선생님 이름 존재함
                             StatusState.patntChartId = Left(JupsuId, 8)
                             StatusState.roomCode = dt.Rows(0).Item("jd_jinchal")  '문서에 방 코드 존재함
-                            StatusState.roomNm = JP(0)   '문서에 방 명 존재함
+                            StatusState.roomNm = roomInfo(0)   '문서에 방 명 존재함
 
                             ' As with yk, jd_etc12 is set before the send and for every jd row
                             ' with this jd_etc9.
@@ -230,15 +226,15 @@ Partial Public Class clsGDbroker
 
                 dt = My_SELECT(myCon, sql, WSREC.DBDir)
                 If dt.Rows.Count <> 0 Then
-                    Dim JP = Split(doctorInfo(dt.Rows(0).Item("jd_jinchal")), ",")
+                    Dim roomInfo = Split(doctorInfo(dt.Rows(0).Item("jd_jinchal")), ",")
 
                     StatusState.deptCode = deptCodeToGoodoc("16" & dt.Rows(0).Item("jd_etc1"))
                     StatusState.deptNm = KwamokNameSeek(myCon, dt.Rows(0).Item("jd_etc1"))  '문서에 부서명존재함
-                    StatusState.doctrCode = JP(1)  '문서에 의사선생님 코드 존재함
-                    StatusState.doctrNm = JP(2)   '문서에 의사선생님 이름 존재함
+                    StatusState.doctrCode = roomInfo(1)  '문서에 의사선생님 코드 존재함
+                    StatusState.doctrNm = roomInfo(2)   '문서에 의사선생님 이름 존재함
                     StatusState.patntChartId = Left(JupsuId, 8)
                     StatusState.roomCode = dt.Rows(0).Item("jd_jinchal")  '문서에 방 코드 존재함
-                    StatusState.roomNm = JP(0)   '문서에 방 명 존재함
+                    StatusState.roomNm = roomInfo(0)   '문서에 방 명 존재함
                 End If
 
             Case 1081 '예약중
@@ -250,21 +246,20 @@ Partial Public Class clsGDbroker
 
                 dt = My_SELECT(myCon, sql, WSREC.DBDir)
                 If dt.Rows.Count <> 0 Then
-                    Dim JP = Split(doctorInfo(dt.Rows(0).Item("jd_jinchal")), ",")
+                    Dim roomInfo = Split(doctorInfo(dt.Rows(0).Item("jd_jinchal")), ",")
 
                     StatusState.deptCode = deptCodeToGoodoc("16" & dt.Rows(0).Item("jd_etc1"))
                     StatusState.deptNm = KwamokNameSeek(myCon, dt.Rows(0).Item("jd_etc1"))  '문서에 부서명존재함
-                    StatusState.doctrCode = JP(1)  '문서에 의사선생님 코드 존재함
-                    StatusState.doctrNm = JP(2)   '문서에 의사선생님 이름 존재함
+                    StatusState.doctrCode = roomInfo(1)  '문서에 의사선생님 코드 존재함
+                    StatusState.doctrNm = roomInfo(2)   '문서에 의사선생님 이름 존재함
                     StatusState.patntChartId = Left(JupsuId, 8)
                     StatusState.roomCode = dt.Rows(0).Item("jd_jinchal")  '문서에 방 코드 존재함
-                    StatusState.roomNm = JP(0)   '문서에 방 명 존재함
+                    StatusState.roomNm = roomInfo(0)   '문서에 방 명 존재함
                 End If
 
         End Select
 
-        Dim i = WSREC.ARSaup
-        StatusState.hospitalNo = WKSREC(i).Yoyangno
+        StatusState.hospitalNo = WKSREC(WSREC.ARSaup).Yoyangno
         Dim joT = New JObject From {
                 {"eventId", 108},
                 {"jobId", StatusState.JobId},
@@ -316,7 +311,6 @@ Partial Public Class clsGDbroker
             Dim psRecv As Text.StringBuilder = New Text.StringBuilder(2048)
             Dim pnRecv As UInt32 = 2048
             GDsangtaeChg = gdl_sendrequestparam(psSend, ByteSizeJson, psRecv, pnRecv).ToInt32() = 200
-            psRecv.ToString()
         Catch ex As Exception
             Msg(ex.Message, MessageBoxButtons.OK, 1, "")
             GDsangtaeChg = False
