@@ -72,7 +72,6 @@ Partial Public Class clsGDbroker
             .wj_sex = CStr(dt1.Rows(0)("wj_sex"))
 
             .wj_etc14 = CStr(dt1.Rows(0)("wj_etc14"))
-            .wj_etc15 = CStr(dt1.Rows(0)("wj_etc15"))
 
             ' Records the workstation that wrote the log entry, not a value from wj.
             .wj_comname = My.Computer.Name

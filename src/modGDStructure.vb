@@ -1,15 +1,4 @@
-''' <summary>
-''' Members of a Module are shared and usable anywhere in selriNia without qualification. Each
-''' Structure here is a value type, so assignment and ByVal passing copy every field. A field of an
-''' element read back from a List or property can't be assigned directly; copy it out, change it,
-''' then store it back.
-''' </summary>
 Module modGDStructure
-    ''' <summary>
-    ''' Dim fields inside a Structure are Public. If these types go through Newtonsoft.Json, the
-    ''' field names as written become the JSON keys, so renaming a field changes what is sent or
-    ''' read.
-    ''' </summary>
     Structure BhRecordData
         Dim auto As Integer             '첫 번째 순차번호 
         ''' <summary>
@@ -433,17 +422,13 @@ Module modGDStructure
         Dim Gubun As String
         Dim JupsuId As String
         Dim Chart As String
-        Dim Jinchal As String    '통원,입원 구분자
+        Dim Jinchal As String    '진료실
         Dim Ymd As String
-        ''' <summary>
-        ''' jTime is a fixed 14-digit text value. Comparing the strings orders times correctly only
-        ''' while every value keeps all 14 digits.
-        ''' </summary>
-        Dim jTime As String      'yyyymmddhhmmss
+        Dim jTime As String      'HHmmss
         Dim Status As String
-        Dim SendConfirm As String 'ASIS rt2.gd_send
-        Dim etc1 As String 'reclnExamCode
-        Dim etc2 As String 'reclnTreatmentCode
+        Dim SendConfirm As String
+        Dim etc1 As String 'yjgubun
+        Dim etc2 As String 'SpecificDate
         Dim etc3 As String 'reclnExamNm
         Dim etc4 As String 'reclnTreatmentNm
         Dim etc5 As String 'reclnExamCdJupsuId
