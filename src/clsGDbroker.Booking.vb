@@ -1,4 +1,3 @@
-Imports MySql.Data.MySqlClient
 Imports System.Text
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq

@@ -1,6 +1,5 @@
 Imports Newtonsoft.Json.Linq
 Imports System.Text
-Imports MySql.Data.MySqlClient
 Imports pelnodexModCommon
 Partial Public Class clsGDbroker
 

@@ -3,7 +3,6 @@ Imports System.Net
 Imports System.Text
 Imports Newtonsoft
 Imports Newtonsoft.Json.Linq
-Imports MySql.Data.MySqlClient
 Imports pelnodexModCommon
 
 Partial Public Class clsGDbroker

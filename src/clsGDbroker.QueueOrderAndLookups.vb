@@ -1,4 +1,3 @@
-Imports MySql.Data.MySqlClient
 Imports System.Text
 Imports System.Security.Cryptography
 Imports System.Windows.Forms

@@ -1,5 +1,4 @@
 Option Strict Off
-Imports MySql.Data.MySqlClient
 Imports MySql.Data
 Imports Newtonsoft.Json.Linq
 Imports System.Windows.Forms

@@ -5,7 +5,6 @@ Imports System.IO
 Imports System.Threading
 Imports Newtonsoft.Json.Linq
 Imports pelnodexModCommon.modCommon
-Imports MySql.Data.MySqlClient
 
 Partial Public Class clsGDbroker
 
